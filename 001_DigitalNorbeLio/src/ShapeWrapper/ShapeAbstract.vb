@@ -253,6 +253,17 @@ Namespace ShapeWrapper
             Return GeometryList
         End Function
 
+        ''' <summary>
+        ''' The flat x, y list of path pathNumber (1-based, one path per geometry section that
+        ''' shows) in the coordinates of the shape's parent, as Visio's Path.Points gives it: one
+        ''' point per row, an ellipse as a polyline within a hundredth of an inch.
+        ''' </summary>
+        Overloads Public Shared Function GetShapePaths(ByVal shape As VTool.Shape, ByVal pathNumber As Integer) As ArrayList
+            Dim xy() As Double = Nothing
+            shape.Paths.Item(pathNumber).Points(0.01, xy)
+            Return New ArrayList(xy)
+        End Function
+
         Overloads Public Shared Function GetGeomeryTypeList(ByVal shape As VTool.Shape, Optional ByVal GeometryNumber As Integer = 0) As ArrayList
             Dim GeometryList As New ArrayList
             Dim projectGeomCount As Short = 10 + GeometryNumber
