@@ -160,8 +160,7 @@ Public Class ConversionTest
             AddLines(twoSections, True, 0, 0, 40 / 25.4, 20 / 25.4)
             page.AddGuide(VisGuideTypes.visHorz, 0, Y(5))
             Dim hidden As Shape = page.DrawRectangle(X(140), Y(100), X(150), Y(90))
-            hidden.Cells("LinePattern").FormulaU = "0"
-            hidden.Cells("FillPattern").FormulaU = "0"
+            Cell(hidden, VisSectionIndices.visSectionFirstComponent, 0, VisCellIndices.visCompNoShow).FormulaU = "TRUE"
             Dim point As Shape = page.DrawPolyline({X(5), Y(5), X(5), Y(5)}, 0)
 
             Dim pcf As New PackageFileCreate

@@ -119,10 +119,11 @@ Namespace ShapeWrapper
                     ' A section made only of 138/139 rows whose vertices all collapse to one point
                     ' is reported as NA_Point. This happens either when the shape's geometry and
                     ' path counts differ, or, with PathCheck off, when the chosen path has fewer
-                    ' than two entries.
+                    ' than two entries. AndAlso keeps Paths.Item from being read on a shape whose
+                    ' geometry does not show, and so has no paths.
                     If CheckGeometryTypesMoveToLineToExcept(geometryTypes) = False Then
                         If ((geometryPointCounter - 1 = geometryPoints.Count - 1 And Not shape.GeometryCount = shape.Paths.Count) OrElse _
-                         (geometryPointCounter - 1 = geometryPoints.Count - 1 And shape.Paths.Item(PathCount).Count < 2 And PathCheck = False)) Then
+                         (geometryPointCounter - 1 = geometryPoints.Count - 1 AndAlso shape.Paths.Item(PathCount).Count < 2 And PathCheck = False)) Then
                             Return ShapeKind.NA_Point
                         End If
                     End If
