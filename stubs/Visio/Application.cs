@@ -2,7 +2,6 @@
 // to be had here). A host creates Visio with `new Application()`.
 
 using System;
-using System.Collections;
 using System.Collections.Generic;
 
 namespace Microsoft.Office.Interop.Visio
@@ -144,7 +143,7 @@ namespace Microsoft.Office.Interop.Visio
         }
     }
 
-    public sealed class Documents : IEnumerable
+    public sealed class Documents
     {
         private readonly Application application;
         private readonly List<Document> list;
@@ -196,11 +195,6 @@ namespace Microsoft.Office.Interop.Visio
             var document = new Document(application, FileName);
             list.Add(document);
             return document;
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return list.ToArray().GetEnumerator();
         }
     }
 
@@ -300,7 +294,7 @@ namespace Microsoft.Office.Interop.Visio
     }
 
     /// <summary>The shapes selected in a window when the Selection was taken.</summary>
-    public sealed class Selection : IEnumerable
+    public sealed class Selection
     {
         private readonly Window window;
         private readonly Shape[] shapes;
@@ -335,11 +329,6 @@ namespace Microsoft.Office.Interop.Visio
             Shape group = window.Page.Group(shapes);
             window.SetSelection(group);
             return group;
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return shapes.GetEnumerator();
         }
     }
 

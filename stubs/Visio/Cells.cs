@@ -69,9 +69,9 @@ namespace Microsoft.Office.Interop.Visio
         }
 
         /// <summary>
-        /// The value as text. With "" (or 0) the cell's own unit is used: "2 in" for a length,
-        /// "30 deg" for an angle, a plain number otherwise; a string value comes without quotes.
-        /// A unit name ("in", "mm", "cm", "pt", "deg", "rad", "%") converts the value to it.
+        /// The value as text in the cell's own unit ("" or 0, the only units the add-in asks for):
+        /// "2 in" for a length, "30 deg" for an angle, a plain number otherwise; a string value comes
+        /// without quotes.
         /// </summary>
         public string ResultStr(object UnitsNameOrCode)
         {
@@ -80,22 +80,16 @@ namespace Microsoft.Office.Interop.Visio
             {
                 return (string)value;
             }
-            double number = (double)value;
-            string unit = UnitsNameOrCode as string;
-            if (unit == null && UnitsNameOrCode != null && Convert.ToInt32(UnitsNameOrCode) != 0)
+            if (!(UnitsNameOrCode is string && (string)UnitsNameOrCode == "") && Convert.ToInt32(UnitsNameOrCode) != 0)
             {
-                throw new ArgumentException("Only unit names, \"\" and 0 are understood.", "UnitsNameOrCode");
+                throw new ArgumentException("Only \"\" and 0 are understood.", "UnitsNameOrCode");
             }
-            if (string.IsNullOrEmpty(unit))
-            {
-                unit = kind == CellKind.Length ? "in" : kind == CellKind.Angle ? "deg" : null;
-            }
+            string unit = kind == CellKind.Length ? "in" : kind == CellKind.Angle ? "deg" : null;
             if (unit == null)
             {
-                return Units.Display(number);
+                return Units.Display((double)value);
             }
-            double factor = Units.Factor(unit);
-            return Units.Display(number / factor) + (unit == "%" ? "%" : " " + unit);
+            return Units.Display((double)value / Units.Factor(unit)) + " " + unit;
         }
 
         /// <summary>The value: a double in internal units, or a string.</summary>

@@ -2,7 +2,6 @@
 // here). Save, SaveAs and Close write nothing; they raise the document events Visio raises.
 
 using System;
-using System.Collections;
 using System.Collections.Generic;
 
 namespace Microsoft.Office.Interop.Visio
@@ -49,9 +48,6 @@ namespace Microsoft.Office.Interop.Visio
             get { return Application.IndexOf(this); }
         }
 
-        /// <summary>The file name given to SaveAs; empty until then.</summary>
-        public string FullName { get; private set; } = "";
-
         /// <summary>Nothing until SetCustomToolbars is called.</summary>
         public UIObject CustomToolbars { get; private set; }
 
@@ -67,7 +63,7 @@ namespace Microsoft.Office.Interop.Visio
             RaiseEvent(EventCodes.DocumentSaved, this, CommandLine());
         }
 
-        /// <summary>Fires before-save-as, records FileName as FullName, then fires saved-as.</summary>
+        /// <summary>Fires before-save-as, then saved-as.</summary>
         public void SaveAs(string FileName)
         {
             if (string.IsNullOrEmpty(FileName))
@@ -75,7 +71,6 @@ namespace Microsoft.Office.Interop.Visio
                 throw new ArgumentException("A file name is needed.", "FileName");
             }
             RaiseEvent(EventCodes.BeforeDocumentSaveAs, this, CommandLine());
-            FullName = FileName;
             RaiseEvent(EventCodes.DocumentSavedAs, this, CommandLine());
         }
 
@@ -98,7 +93,7 @@ namespace Microsoft.Office.Interop.Visio
         }
     }
 
-    public sealed class Pages : IEnumerable
+    public sealed class Pages
     {
         private readonly Document document;
         private readonly List<Page> list;
@@ -141,14 +136,10 @@ namespace Microsoft.Office.Interop.Visio
             return (short)(list.IndexOf(page) + 1);
         }
 
-        public IEnumerator GetEnumerator()
-        {
-            return list.ToArray().GetEnumerator();
-        }
     }
 
     /// <summary>The document's colour palette: Visio's default 24 colours, indexed from 0.</summary>
-    public sealed class Colors : IEnumerable
+    public sealed class Colors
     {
         private static readonly byte[,] DefaultPalette =
         {
@@ -165,7 +156,7 @@ namespace Microsoft.Office.Interop.Visio
         {
             for (int i = 0; i < DefaultPalette.GetLength(0); i++)
             {
-                list.Add(new Color((short)i, DefaultPalette[i, 0], DefaultPalette[i, 1], DefaultPalette[i, 2]));
+                list.Add(new Color(DefaultPalette[i, 0], DefaultPalette[i, 1], DefaultPalette[i, 2]));
             }
         }
 
@@ -186,24 +177,16 @@ namespace Microsoft.Office.Interop.Visio
                 return list[index];
             }
         }
-
-        public IEnumerator GetEnumerator()
-        {
-            return list.ToArray().GetEnumerator();
-        }
     }
 
     public sealed class Color
     {
-        internal Color(short index, short red, short green, short blue)
+        internal Color(short red, short green, short blue)
         {
-            Index = index;
             Red = red;
             Green = green;
             Blue = blue;
         }
-
-        public short Index { get; private set; }
 
         public short Red { get; private set; }
 
@@ -213,7 +196,7 @@ namespace Microsoft.Office.Interop.Visio
     }
 
     /// <summary>The document's fonts; a character's Font cell holds a font's ID.</summary>
-    public sealed class Fonts : IEnumerable
+    public sealed class Fonts
     {
         private static readonly string[] DefaultFonts = { "Arial", "Times New Roman", "Courier New", "Symbol", "MS Gothic" };
 
@@ -223,29 +206,7 @@ namespace Microsoft.Office.Interop.Visio
         {
             for (int i = 0; i < DefaultFonts.Length; i++)
             {
-                list.Add(new Font(i, (short)(i + 1), DefaultFonts[i]));
-            }
-        }
-
-        public short Count
-        {
-            get { return (short)list.Count; }
-        }
-
-        /// <summary>1-based index, or the font's name.</summary>
-        public Font this[object NameOrIndex]
-        {
-            get
-            {
-                string name = NameOrIndex as string;
-                foreach (Font font in list)
-                {
-                    if (name != null ? font.Name == name : font.Index == Convert.ToInt32(NameOrIndex))
-                    {
-                        return font;
-                    }
-                }
-                throw new ArgumentException("No such font.", "NameOrIndex");
+                list.Add(new Font(i, DefaultFonts[i]));
             }
         }
 
@@ -260,25 +221,17 @@ namespace Microsoft.Office.Interop.Visio
             }
             throw new ArgumentException("No font has ID " + nID + ".", "nID");
         }
-
-        public IEnumerator GetEnumerator()
-        {
-            return list.ToArray().GetEnumerator();
-        }
     }
 
     public sealed class Font
     {
-        internal Font(int id, short index, string name)
+        internal Font(int id, string name)
         {
             ID = id;
-            Index = index;
             Name = name;
         }
 
         public int ID { get; private set; }
-
-        public short Index { get; private set; }
 
         public string Name { get; private set; }
     }

@@ -27,11 +27,6 @@ namespace Microsoft.Office.Interop.Visio
             this.source = source;
         }
 
-        public int Count
-        {
-            get { return events.Count; }
-        }
-
         /// <summary>Adds an advise for one event code; the returned Event's Delete removes it.</summary>
         public Event AddAdvise(short EventCode, IVisEventProc SinkIUnkOrIDisp, string IIDSink, string TargetArgs)
         {
@@ -40,7 +35,7 @@ namespace Microsoft.Office.Interop.Visio
                 throw new System.ArgumentNullException("SinkIUnkOrIDisp");
             }
             lastID++;
-            var advise = new Event(this, EventCode, lastID, SinkIUnkOrIDisp, TargetArgs);
+            var advise = new Event(this, EventCode, lastID, SinkIUnkOrIDisp);
             events.Add(advise);
             return advise;
         }
@@ -68,20 +63,17 @@ namespace Microsoft.Office.Interop.Visio
     {
         private readonly EventList list;
 
-        internal Event(EventList list, short eventCode, int id, IVisEventProc sink, string targetArgs)
+        internal Event(EventList list, short eventCode, int id, IVisEventProc sink)
         {
             this.list = list;
             EventCode = eventCode;
             ID = id;
             Sink = sink;
-            TargetArgs = targetArgs;
         }
 
-        public short EventCode { get; private set; }
+        internal short EventCode { get; private set; }
 
-        public int ID { get; private set; }
-
-        public string TargetArgs { get; private set; }
+        internal int ID { get; private set; }
 
         internal IVisEventProc Sink { get; private set; }
 
