@@ -8,10 +8,8 @@ namespace EXCreatePackage
     /// </summary>
     public static class GRAPHIC_OBJ_TYPE
     {
-        public const Byte GRAPHIC_TYPE_LINE = 0x4C;    // 'L'
         public const Byte GRAPHIC_TYPE_OVAL = 0x4F;    // 'O'
         public const Byte GRAPHIC_TYPE_POLYGON = 0x50; // 'P'
-        public const Byte GRAPHIC_TYPE_RECT = 0x52;    // 'R'
         public const Byte GRAPHIC_TYPE_TEXT = 0x54;    // 'T'
     }
 
