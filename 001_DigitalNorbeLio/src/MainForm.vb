@@ -206,6 +206,7 @@ Public Class MainForm
 
         ' タイトルの再取得
         strTitle = ndia.txtTitle.Text
+        ndia.Dispose()
 
         ' 新規にパッケージファイルを作成する
         Dim pcf As New EXCreatePackage.PackageFileCreate()
