@@ -206,4 +206,25 @@ Public Class ConversionTest
             Assert.Contains(point.Name & " -> None(Point)", log)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub TurnedNearlyRoundEllipseIsAPolygon()
+        Using run As New VisioRun
+            Dim page As Page = OutlinedPage(run)
+            ' 2.3 x 2 in: both sizes round to 2 whole inches, yet the shape is no circle.
+            page.DrawOval(X(10), Y(60), X(10) + 2.3, Y(60) + 2).Cells("Angle").FormulaU = "30 deg"
+            Dim pcf As New PackageFileCreate
+            Assert.True(New PageWrapper.Page(page, New Controller(run.App).LoadMsgboxResource()).PackageFileCreate(pcf))
+            Assert.IsType(Of ShapePolygon)(Parts(pcf)(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PageWithoutOutlineGivesNoParts()
+        Using run As New VisioRun
+            Dim page As Page = run.OpenTemplate().Pages(1)
+            page.DrawRectangle(1, 1, 2, 2)
+            Assert.False(New PageWrapper.Page(page, New Controller(run.App).LoadMsgboxResource()).PackageFileCreate(New PackageFileCreate))
+        End Using
+    End Sub
 End Class

@@ -60,9 +60,8 @@ Namespace PageWrapper
             End If
 
             If matchF = True Then
-                ' This branch ignores the polygon result and reaches End Function, so the function
-                ' returns its default value, False.
-                PolygonShapeGroup(obj, shape, angle)
+                ' This branch returns the polygon's result.
+                Return PolygonShapeGroup(obj, shape, angle)
             Else
                 Dim posMoveX As Integer
                 Dim posMoveY As Integer
@@ -81,6 +80,8 @@ Namespace PageWrapper
 
                 lineObj = New EXCreatePackage.Parts.ShapeLine(posMoveX, posMoveY, posOutX, posOutY)
 
+                ' The first point is checked here, before the loop below reuses posMoveX and posMoveY.
+                If posMoveX < 0 Or dpiWidth < posMoveX Or posMoveY < 0 Or dpiHeight < posMoveY Then outOfFrame = True
                 If posPoint.Count > 4 Then
                     For loopCnt As Integer = 4 To posPoint.Count - 1 Step 2
                         posMoveX = CType(CType(posPoint(loopCnt), Double) - x0_inch, Double) * 25.4
@@ -110,8 +111,8 @@ Namespace PageWrapper
                 log.logging("Line")
                 log.loggingEnd()
                 ' posMoveX and posMoveY were overwritten by the loop, so this checks the second
-                ' point and the last point only. The check is inclusive, so a value equal to
-                ' dpiWidth or dpiHeight still counts as inside.
+                ' point and the last point; the first was checked before the loop. The check is
+                ' inclusive, so a value equal to dpiWidth or dpiHeight still counts as inside.
                 If posMoveX < 0 Or dpiWidth < posMoveX Or _
                    posMoveY < 0 Or dpiHeight < posMoveY Or _
                    posOutX < 0 Or dpiWidth < posOutX Or _
@@ -191,6 +192,9 @@ Namespace PageWrapper
 
                     lineObj = New EXCreatePackage.Parts.ShapeLine(posMoveX, posMoveY, posOutX, posOutY)
 
+                    ' Each section's first point is checked before the loop below reuses posMoveX and
+                    ' posMoveY.
+                    If posMoveX < 0 Or dpiWidth < posMoveX Or posMoveY < 0 Or dpiHeight < posMoveY Then outOfFrame = True
                     If CInt(strPathTmp(0)) + 4 < CInt(strPathTmp(1)) Then
                         ' The loop includes end and reads end+1, so end must point at an X value
                         ' for the Y to exist.
@@ -202,6 +206,11 @@ Namespace PageWrapper
                             lineObj.AddPosition(posMoveX, posMoveY)
                         Next
                     End If
+                    ' Then its second point and its last point, so that every section is checked.
+                    If posMoveX < 0 Or dpiWidth < posMoveX Or _
+                       posMoveY < 0 Or dpiHeight < posMoveY Or _
+                       posOutX < 0 Or dpiWidth < posOutX Or _
+                       posOutY < 0 Or dpiHeight < posOutY Then outOfFrame = True
 
 
                     '色
@@ -227,8 +236,8 @@ Namespace PageWrapper
             'postionCheck
             log.logging("Line")
             log.loggingEnd()
-            ' These values come from the last non-polygon section only. If every section was a
-            ' polygon they are still 0 and pass the check.
+            ' Each non-polygon section was checked in the loop; these values repeat the last one.
+            ' If every section was a polygon they are still 0 and pass the check.
             If posMoveX < 0 Or dpiWidth < posMoveX Or _
                posMoveY < 0 Or dpiHeight < posMoveY Or _
                posOutX < 0 Or dpiWidth < posOutX Or _
@@ -292,6 +301,8 @@ Namespace PageWrapper
                 posOut2Y _
                 )
 
+            ' The first point is checked here, before the loop below reuses posMoveX and posMoveY.
+            If posMoveX < 0 Or dpiWidth < posMoveX Or posMoveY < 0 Or dpiHeight < posMoveY Then outOfFrame = True
             ' Points after the third are added up to and including the section's end index.
             If CInt(pathNum(0)) + 6 < CInt(pathNum(1)) Then
                 For loopCnt2 As Integer = CInt(pathNum(0)) + 6 To CInt(pathNum(1)) Step 2
@@ -326,7 +337,8 @@ Namespace PageWrapper
             'postionCheck
             log.logging("Polygon")
             log.loggingEnd()
-            ' As in PolygonShapeGroup, posMoveX and posMoveY hold the last added point here.
+            ' As in PolygonShapeGroup, posMoveX and posMoveY hold the last added point here; the
+            ' first was checked before the loop.
             If posMoveX < 0 Or dpiWidth < posMoveX Or _
                posMoveY < 0 Or dpiHeight < posMoveY Or _
                posOutX < 0 Or dpiWidth < posOutX Or _
@@ -704,6 +716,8 @@ Namespace PageWrapper
             )
 
 
+            ' The first point is checked here, before the loop below reuses posMoveX and posMoveY.
+            If posMoveX < 0 Or dpiWidth < posMoveX Or posMoveY < 0 Or dpiHeight < posMoveY Then outOfFrame = True
             If posPoint.Count > 6 Then
                 ' Add position points to the Polygon
                 For loopCnt As Integer = 6 To posPoint.Count - 2 Step 2
@@ -746,9 +760,8 @@ Namespace PageWrapper
             'postionCheck
             log.logging("Polygon")
             log.loggingEnd()
-            ' By this point posMoveX and posMoveY hold the last vertex added, so middle vertices
-            ' are not range-checked. Only the first point is checked when the polygon has no more
-            ' than three points.
+            ' By this point posMoveX and posMoveY hold the last vertex added; the first was checked
+            ' before the loop, and middle vertices are not range-checked.
             If posMoveX < 0 Or dpiWidth < posMoveX Or _
                posMoveY < 0 Or dpiHeight < posMoveY Or _
                posOutX < 0 Or dpiWidth < posOutX Or _

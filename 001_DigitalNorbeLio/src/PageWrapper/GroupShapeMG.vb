@@ -165,7 +165,7 @@ Namespace PageWrapper
             ' line branch is skipped.
             If ShapeAbstract.StartEndPointMatch(shape, geometryNumber) And lineShape.FillColor <> 67108864 Then
                 'Polygon
-                PolygonShapeMGGroup(obj, shape, angle, geometryNumber, pathCount)
+                Return PolygonShapeMGGroup(obj, shape, angle, geometryNumber, pathCount)
             Else
                 'Line
                 Dim columnTopLeft As Integer = ((CDbl(paths(0)) - x0_inch) * 25.4)
@@ -174,6 +174,9 @@ Namespace PageWrapper
                 Dim rowRightBottom As Integer = ((y0_inch - CDbl(paths(3))) * 25.4)
                 Dim line As ShapeLine = New ShapeLine(columnTopLeft, rowTopLeft, columnRightBottom, rowRightBottom)
 
+                ' The first point is checked here, before the loop below reuses columnTopLeft and
+                ' rowTopLeft.
+                If columnTopLeft < 0 Or dpiWidth < columnTopLeft Or rowTopLeft < 0 Or dpiHeight < rowTopLeft Then outOfFrame = True
                 ' Third and later points are appended in order. The loop reads paths(m + 1), so
                 ' the list must hold an even count.
                 If paths.Count > 4 Then
@@ -274,6 +277,9 @@ Namespace PageWrapper
 
                     Dim divideLine As ShapeLine = New ShapeLine(columnTopLeft, rowTopLeft, columnRightBottom, rowRightBottom)
 
+                    ' The first point is checked here, before the loop below reuses columnTopLeft and
+                    ' rowTopLeft.
+                    If columnTopLeft < 0 Or dpiWidth < columnTopLeft Or rowTopLeft < 0 Or dpiHeight < rowTopLeft Then outOfFrame = True
                     ' The loop runs up to end inclusive and also reads paths(end + 1), so end must
                     ' be an x index no later than paths.Count - 2. For example, start 0 and end 8
                     ' append the points at indexes 4, 6 and 8.
@@ -284,6 +290,11 @@ Namespace PageWrapper
                             divideLine.AddPosition(columnTopLeft, rowTopLeft)
                         Next
                     End If
+                    ' Then its second point and its last point, so that every segment is checked.
+                    If columnTopLeft < 0 Or dpiWidth < columnTopLeft Or _
+                        rowTopLeft < 0 Or dpiHeight < rowTopLeft Or _
+                        columnRightBottom < 0 Or dpiWidth < columnRightBottom Or _
+                        rowRightBottom < 0 Or dpiHeight < rowRightBottom Then outOfFrame = True
 
                     divideLine.SetFgColor(lineShape.LineColor)
                     divideLine.SetLinePattern(lineShape.LinePatternProEX, lineShape.LineWeightProEX)
@@ -295,8 +306,8 @@ Namespace PageWrapper
             obj.AddObject(groupDivLine)
             log.logging("Line")
             log.loggingEnd()
-            ' Only the coordinates of the last segment drawn as a line are checked. If every
-            ' segment went to the polygon converter, they are still 0.
+            ' Each segment drawn as a line was checked in the loop, the last one again here. If
+            ' every segment went to the polygon converter, they are still 0.
             If columnTopLeft < 0 Or dpiWidth < columnTopLeft Or _
                 rowTopLeft < 0 Or dpiHeight < rowTopLeft Or _
                 columnRightBottom < 0 Or dpiWidth < columnRightBottom Or _
@@ -337,6 +348,9 @@ Namespace PageWrapper
                                                            columnRightBottom, rowRightBottom, _
                                                            columnLeftTop2, rowLeftTop2)
 
+            ' The first point is checked here, before the loop below reuses columnTopLeft and
+            ' rowTopLeft.
+            If columnTopLeft < 0 Or dpiWidth < columnTopLeft Or rowTopLeft < 0 Or dpiHeight < rowTopLeft Then outOfFrame = True
             ' Points from the fourth onward are appended through pathNum(1) inclusive, which also
             ' reads linepaths(pathNum(1) + 1).
             If CInt(pathNum(0)) + 6 < CInt(pathNum(1)) Then
@@ -543,6 +557,9 @@ Namespace PageWrapper
                                                            columnRightBottom, rowRightBottom, _
                                                            columnLeftTop2, rowLeftTop2)
 
+            ' The first point is checked here, before the loop below reuses columnTopLeft and
+            ' rowTopLeft.
+            If columnTopLeft < 0 Or dpiWidth < columnTopLeft Or rowTopLeft < 0 Or dpiHeight < rowTopLeft Then outOfFrame = True
             ' Further points are converted with the same rule as the first three. The branch
             ' condition is re-evaluated for each point and must stay identical to the one above.
             If paths.Count > 6 Then

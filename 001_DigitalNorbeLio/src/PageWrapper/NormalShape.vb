@@ -17,8 +17,7 @@ Namespace PageWrapper
         ''' <param name="shape">線のシェイプ</param>
         Public Function LineShape(ByVal obj As EXCreatePackage.PackageFileCreate, ByVal shape As Visio.Shape) As Boolean
 
-            ' If the polygon branch runs, nothing sets the return value, so the Function returns
-            ' False even though PolygonShape has added its part.
+            ' In the polygon branch the result is PolygonShape's.
             Dim sLine As New LineShape(shape, 0)
 
             ' A shape is skipped only when the line is hidden (100 % transparent or pattern 0) and
@@ -37,7 +36,7 @@ Namespace PageWrapper
             '始点終点が一致する場合はポリゴンとして処理 
             If ShapeAbstract.StartEndPointMatch(shape, 0) And Not sLine.FillColor = &H4000000 Then
                 '塗りの色が透過でない場合はポリゴンとして処理 
-                PolygonShape(obj, shape)
+                Return PolygonShape(obj, shape)
             Else
 
                 Dim x1 As Integer
@@ -56,6 +55,8 @@ Namespace PageWrapper
 
                 objLine = New EXCreatePackage.Parts.ShapeLine(x1, y1, x2, y2)
 
+                ' The first point is checked here, before the loop below reuses x1 and y1.
+                If x1 < 0 Or x1 > dpiWidth Or y1 < 0 Or y1 > dpiHeight Then outOfFrame = True
                 ' lines is a flat x,y list. The first four values are the two points passed to the
                 ' constructor and each further pair is appended, so an odd count would fail on
                 ' lines(i + 1).
@@ -80,7 +81,7 @@ Namespace PageWrapper
                 log.loggingEnd()
 
                 ' The loop has overwritten x1 and y1, so this test sees the second point and the
-                ' last point, not the first.
+                ' last point; the first was checked before the loop.
                 If (x1 < 0 Or x1 > dpiWidth Or y1 < 0 Or y1 > dpiHeight) Or _
                     (x2 < 0 Or x2 > dpiWidth Or y2 < 0 Or y2 > dpiHeight) Then
                     outOfFrame = True
@@ -144,6 +145,8 @@ Namespace PageWrapper
 
                         objLine = New EXCreatePackage.Parts.ShapeLine(x1, y1, x2, y2)
 
+                        ' Each part's first point is checked before the loop below reuses x1 and y1.
+                        If x1 < 0 Or x1 > dpiWidth Or y1 < 0 Or y1 > dpiHeight Then outOfFrame = True
                         ' Extra points run from start+4 up to and including end, and each one
                         ' reads index n and n+1. Example: "=8,14" takes the first two points from
                         ' indices 8 to 11, then points from 12/13 and 14/15.
@@ -155,6 +158,9 @@ Namespace PageWrapper
                                 objLine.AddPosition(x1, y1)
                             Next
                         End If
+                        ' Then its second point and its last point, so that every part is checked.
+                        If (x1 < 0 Or x1 > dpiWidth Or y1 < 0 Or y1 > dpiHeight) Or _
+                            (x2 < 0 Or x2 > dpiWidth Or y2 < 0 Or y2 > dpiHeight) Then outOfFrame = True
 
                         objLine.SetFgColor(sLine.LineColor)
 
@@ -173,8 +179,8 @@ Namespace PageWrapper
             log.logging("Line")
             log.loggingEnd()
 
-            ' Only the last part converted as a line is checked here. If every part became a
-            ' polygon, x1 to y2 still hold 0.
+            ' Each part converted as a line was checked in the loop, the last one again here. If
+            ' every part became a polygon, x1 to y2 still hold 0.
             If (x1 < 0 Or x1 > dpiWidth Or y1 < 0 Or y1 > dpiHeight) Or _
                 (x2 < 0 Or x2 > dpiWidth Or y2 < 0 Or y2 > dpiHeight) Then
                 outOfFrame = True
@@ -216,6 +222,8 @@ Namespace PageWrapper
 
             objPoly = New EXCreatePackage.Parts.ShapePolygon(x1, y1, x2, y2, x3, y3)
 
+            ' The first point is checked here, before the loop below reuses x1 and y1.
+            If x1 < 0 Or x1 > dpiWidth Or y1 < 0 Or y1 > dpiHeight Then outOfFrame = True
             ' The same inclusive range rule as in DivideLineShape applies, starting after the
             ' three constructor points.
             If CType(pathNum(0), Integer) + 6 < CType(pathNum(1), Integer) Then
@@ -241,7 +249,8 @@ Namespace PageWrapper
             log.logging("Polygon")
             log.loggingEnd()
 
-            ' As in LineShape, x1 and y1 hold the last appended point here.
+            ' As in LineShape, x1 and y1 hold the last appended point here; the first was checked
+            ' before the loop.
             If (x1 < 0 Or x1 > dpiWidth Or y1 < 0 Or y1 > dpiHeight) Or _
                 (x2 < 0 Or x2 > dpiWidth Or y2 < 0 Or y2 > dpiHeight) Or _
                 (x3 < 0 Or x3 > dpiWidth Or y3 < 0 Or y3 > dpiHeight) Then
@@ -555,6 +564,8 @@ Namespace PageWrapper
 
             objPoly = New EXCreatePackage.Parts.ShapePolygon(px1, py1, px2, py2, pxi, pyi)
 
+            ' The first vertex is checked here, before the loop below reuses px1 and py1.
+            If px1 < 0 Or px1 > dpiWidth Or py1 < 0 Or py1 > dpiHeight Then outOfFrame = True
             'パスデータの数だけループする 
             If polyPaths.Count > 6 Then
                 For n As Integer = 6 To polyPaths.Count - 1 Step 2
@@ -588,7 +599,8 @@ Namespace PageWrapper
             log.logging("Polygon")
             log.loggingEnd()
 
-            ' By this point px1 and py1 hold the last appended vertex.
+            ' By this point px1 and py1 hold the last appended vertex; the first was checked
+            ' before the loop.
             If (px1 < 0 Or px1 > dpiWidth Or py1 < 0 Or py1 > dpiHeight) Or _
                 (px2 < 0 Or px2 > dpiWidth Or py2 < 0 Or py2 > dpiHeight) Or _
                 (pxi < 0 Or pxi > dpiWidth Or pyi < 0 Or pyi > dpiHeight) Then

@@ -30,7 +30,7 @@ Namespace PageWrapper
       ' A path whose start and end points match, and that has a FillColor other than &H4000000, is
       ' drawn as a polygon. Any other path stays an open polyline.
       If ShapeAbstract.StartEndPointMatch(shape, geometryNumber) And (Not ls.FillColor = &H4000000) Then
-        PolygonShapeMG(obj, shape, geometryNumber, pathCount)
+        Return PolygonShapeMG(obj, shape, geometryNumber, pathCount)
       Else
         ' Paths are flat X,Y pairs in page inches. Visio Y grows upward, so Y is flipped against
         ' y0_inch. The assignment to Integer rounds to the nearest value: with x = 3.0 and x0_inch
@@ -41,6 +41,8 @@ Namespace PageWrapper
         Dim posY2 As Integer = (y0_inch - CDbl(lspath(3))) * 25.4
         Dim line As New ShapeLine(posX, posY, posX2, posY2)
 
+        ' The first point is checked here, before the loop below reuses posX and posY.
+        If (posX < 0 Or dpiWidth < posX) Or (posY < 0 Or dpiHeight < posY) Then outOfFrame = True
         If lspath.Count > 4 Then
           ' Points after the first two start at index 4 and are taken in steps of two.
           For i As Integer = 4 To lspath.Count - 1 Step 2
@@ -97,6 +99,8 @@ Namespace PageWrapper
           posY2 = (y0_inch - CDbl(linepath(CInt(ints(0)) + 3))) * 25.4
           Dim line As New ShapeLine(posX, posY, posX2, posY2)
 
+          ' The first point is checked here, before the loop below reuses posX and posY.
+          If (posX < 0 Or dpiWidth < posX) Or (posY < 0 Or dpiHeight < posY) Then outOfFrame = True
           ' A segment gives at least two points, at start..start+3. Further pairs are read up to
           ' and including index end.
           If CInt(ints(0)) + 4 < CInt(ints(1)) Then
@@ -106,6 +110,9 @@ Namespace PageWrapper
               line.AddPosition(posX, posY)
             Next
           End If
+          ' Then its second point and its last point, so that every segment is checked.
+          If (posX < 0 Or dpiWidth < posX) Or (posY < 0 Or dpiHeight < posY) _
+             Or (posX2 < 0 Or dpiWidth < posX2) Or (posY2 < 0 Or dpiHeight < posY2) Then outOfFrame = True
           line.SetFgColor(dls.LineColor)
           line.SetLinePattern(CType(dls.LinePatternProEX, Byte), CType(dls.LineWeightProEX, Byte))
           line.SetArrowType(dls.LineBeginEndArrowProEX, dls.LineArrowTypeProEX)
@@ -118,7 +125,7 @@ Namespace PageWrapper
       obj.AddObject(dgroup)
       log.logging("Line")
       log.loggingEnd()
-      ' Only the coordinates left over from the loop reach this check.
+      ' Each segment was checked in the loop; the coordinates left over from it are checked again.
       If (posX < 0 Or dpiWidth < posX) Or (posY < 0 Or dpiHeight < posY) _
          Or (posX2 < 0 Or dpiWidth < posX2) Or (posY2 < 0 Or dpiHeight < posY2) Then
         outOfFrame = True
@@ -139,6 +146,8 @@ Namespace PageWrapper
       Dim posY3 As Integer = (y0_inch - CDbl(linepaths(CInt(pathNum(0)) + 5))) * 25.4
       Dim polygon As New ShapePolygon(posX, posY, posX2, posY2, posX3, posY3)
 
+      ' The first point is checked here, before the loop below reuses posX and posY.
+      If (posX < 0 Or dpiWidth < posX) Or (posY < 0 Or dpiHeight < posY) Then outOfFrame = True
       If CInt(pathNum(0)) + 6 < CInt(pathNum(1)) Then
         For i As Integer = CInt(pathNum(0)) + 6 To CInt(pathNum(1)) Step 2
           posX = (CDbl(linepaths(i)) - x0_inch) * 25.4
@@ -362,6 +371,8 @@ Namespace PageWrapper
       Dim pposY3 As Integer = (posY3) * 25.4
       Dim polygon As New ShapePolygon(pposX, pposY, pposX2, pposY2, pposX3, pposY3)
 
+      ' The first vertex is checked here, before the loop below reuses pposX and pposY.
+      If (pposX < 0 Or dpiWidth < pposX) Or (pposY < 0 Or dpiHeight < pposY) Then outOfFrame = True
       If polypath.Count > 6 Then
         For i As Integer = 6 To polypath.Count - 1 Step 2
           If (ps.LineRounding > 0) And

@@ -45,8 +45,11 @@ Friend Class Page
 
         'base DPI shape
         Dim dpiShape As ShapeWrapper.DPIShape = Me.GetDPIShape()
-        ' The page must hold a DPI shape, or dpiShape is Nothing and this line throws. PinX minus
-        ' LocPinX is the frame's left edge when the frame is not rotated.
+        ' Without a DPI shape there is no frame to measure against, and nothing is converted.
+        If IsNothing(dpiShape) Then
+            Return False
+        End If
+        ' PinX minus LocPinX is the frame's left edge when the frame is not rotated.
         x0_inch = dpiShape.PinX - dpiShape.LocPinX
         y0_inch = dpiShape.PinY + dpiShape.LocPinY
         ' Inches to millimetres, rounded by CInt. For example, 4 in gives 101.6 mm, which is

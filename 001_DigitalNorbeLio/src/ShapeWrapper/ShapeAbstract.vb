@@ -163,9 +163,9 @@ Namespace ShapeWrapper
                     End If
 
                 Case 143
-                    ' Width and height are compared after CInt on internal units (inches). For
-                    ' example, 2.3 and 2.4 both round to 2, so the shape counts as a circle.
-                    If CInt(shape.CellsSRC(VTool.VisSectionIndices.visSectionObject, VTool.VisRowIndices.visRowXFormOut, VTool.VisCellIndices.visXFormWidth).ResultIU) = CInt(shape.CellsSRC(VTool.VisSectionIndices.visSectionObject, VTool.VisRowIndices.visRowXFormOut, VTool.VisCellIndices.visXFormHeight).ResultIU) Then
+                    ' Width and height are compared in whole millimetres, the unit of the parts.
+                    ' For example, 2.3 in and 2.4 in give 58 and 61, so the shape is an ellipse.
+                    If CInt(shape.CellsSRC(VTool.VisSectionIndices.visSectionObject, VTool.VisRowIndices.visRowXFormOut, VTool.VisCellIndices.visXFormWidth).ResultIU * 25.4) = CInt(shape.CellsSRC(VTool.VisSectionIndices.visSectionObject, VTool.VisRowIndices.visRowXFormOut, VTool.VisCellIndices.visXFormHeight).ResultIU * 25.4) Then
                         Return ShapeKind.CircleShape
                     Else
                         Return ShapeKind.EllipseShape
@@ -994,7 +994,7 @@ Namespace ShapeWrapper
                                    VTool.VisRowIndices.visRowComponent, _
                                    VTool.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Then
 
-                    Return 67108864
+                    Return 100
                 End If
 
                 If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
@@ -1168,7 +1168,8 @@ Namespace ShapeWrapper
 
                 ' ResultStr("") returns the angle with its unit text. The last four characters are
                 ' cut off and the rest is rounded to a whole number, so "30 deg" gives 30. The
-                ' setter writes its value in internal units (radians) through ResultIUForce.
+                ' setter takes degrees as well and writes them in internal units (radians)
+                ' through ResultIUForce.
                 Return CInt(Left(angleText, angleText.Length - 4))
 
             End Get
@@ -1176,7 +1177,7 @@ Namespace ShapeWrapper
             Set(ByVal value As Double)
                 mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
                                              VTool.VisRowIndices.visRowXFormOut, _
-                                             VTool.VisCellIndices.visXFormAngle).ResultIUForce() = value
+                                             VTool.VisCellIndices.visXFormAngle).ResultIUForce() = value * Math.PI / 180
             End Set
         End Property
 
