@@ -71,8 +71,9 @@ Class Controller
                     End If
                 Next
             Else
-                ' No removes the dropped shape and leaves the page unchanged.
-                shape.Delete()
+                ' No removes the dropped shape, when the context gave one, and leaves the page
+                ' unchanged.
+                If Not IsNothing(shape) Then shape.Delete()
                 Return
             End If
         End If
@@ -112,7 +113,7 @@ Class Controller
         ResAppCommand.SolutionID = Constants.SolutionID
         ResAppCommand.SetValue("sid", Constants.SolutionID)
 
-        If IsNothing(CType(mActiveDocument, Visio.IVDocument).CustomToolbars) Then
+        If IsNothing(CType(visDoc, Visio.IVDocument).CustomToolbars) Then
             If IsNothing(CType(mApp, Visio.IVApplication).CustomToolbars) Then
                 uiObject = mApp.BuiltInToolbars(0)
             Else
@@ -144,7 +145,7 @@ Class Controller
             ' Add the first tool button in the new custom toolbar.
             Dim toolbarIts As Visio.ToolbarItems = CType(newToolbar, Visio.IVToolbar).ToolbarItems
             ToolbarItemArg = CType(toolbarIts, Visio.IVToolbarItems). _
-                                             AddAt(toolbarIndex)
+                                             AddAt(0)
             ResAppCommand.SetValue("cmd", Constants.CMD.ConvertForPeltetro)
 
             ToolbarItemArg.ActionText = MsgBoxRes.Item("visToolbarItem_ActionText")

@@ -93,6 +93,7 @@ Public Class MainForm
 
             MessageBox.Show(Me.mResource.Item("PackageFileNotInput"), Me.mResource.Item("Error"), _
                 MessageBoxButtons.OK, MessageBoxIcon.Information)
+            pd.Dispose()
             Exit Sub
 
         End If
@@ -104,6 +105,7 @@ Public Class MainForm
 
                 MessageBox.Show(Me.mResource.Item("PackageFileNotCreated"), Me.mResource.Item("Error"), _
                     MessageBoxButtons.OK, MessageBoxIcon.Error)
+                pd.Dispose()
                 Exit Sub
 
             End If
@@ -118,6 +120,7 @@ Public Class MainForm
         If packageType <> 3 Then
             MessageBox.Show(Me.mResource.Item("InvalidPackage"), Me.mResource.Item("Error"), _
                 MessageBoxButtons.OK, MessageBoxIcon.Error)
+            pd.Dispose()
             Exit Sub
         End If
 

@@ -79,9 +79,10 @@ Public Class LoadXML
         Me.mFilePath = filePath
 
         If File.Exists(filePath) Then
+            Dim stream As FileStream = Nothing
             Try
                 Dim serializer As New XmlSerializer(GetType(DictionaryEntry()))
-                Dim stream As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read)
+                stream = New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read)
                 Dim readerSettings As New XmlReaderSettings()
                 ' A file containing a DTD fails to deserialize and ends with the same empty table.
                 readerSettings.DtdProcessing = DtdProcessing.Prohibit
@@ -106,6 +107,8 @@ Public Class LoadXML
 
             Catch foo As Exception
                 Dim bar As Exception = foo
+                ' A file that fails to read is closed here, as it is after a good read.
+                If Not IsNothing(stream) Then stream.Close()
             End Try
         End If
     End Function

@@ -103,9 +103,9 @@ Namespace VisioHandle
             Dim visApp As Application      ' Visio-Anwendung
             Dim sMarkerData As String      ' Marker-Daten (kann Text oder RCW sein)
 
-            ' Any failed cast or exception thrown by a subscribed handler ends up in the empty
-            ' Catch. Handlers after the failing one are not called, and the exception never
-            ' reaches the caller.
+            ' Any failed cast or exception thrown by a subscribed handler is shown to the user.
+            ' Handlers after the failing one are not called, and the exception never reaches the
+            ' caller.
             Try
                 Select Case nEventCode  ' Event umschalten
                     ' -----------------------------------------------------------------------------
@@ -129,7 +129,7 @@ Namespace VisioHandle
                 End Select
 
             Catch ex As Exception
-
+                _Shared.ShowErrorMessage(ex)
             End Try
 
             ' Every event code, handled or not, gets Nothing back.
@@ -185,7 +185,7 @@ Namespace VisioHandle
         End Sub
 
         ''' <summary>
-        ''' As in the application listener, exceptions from casts or handlers are caught and dropped
+        ''' As in the application listener, exceptions from casts or handlers are caught and shown
         ''' here, and Nothing is always returned.
         ''' </summary>
         Protected Overrides Function VisEventProc(ByVal nEventCode As Short, ByVal pSourceObj As Object, _
@@ -224,7 +224,7 @@ Namespace VisioHandle
                 End Select
 
             Catch ex As Exception
-
+                _Shared.ShowErrorMessage(ex)
             End Try
 
             Return Nothing  ' Event ist vorbei
