@@ -109,7 +109,7 @@ namespace EXCreatePackage {
                         Point p1 = m_LinePointList[i - 1];
                         Point p2 = m_LinePointList[i];
 
-                        if (!graphic_top_data.lineColor.fg.IsTransparent()) {
+                        if (!graphic_top_data.lineColor.bg.IsTransparent()) {
                             g.DrawLine(bgpen, p1, p2);
                         }
                         g.DrawLine(pen, p1, p2);
@@ -128,6 +128,8 @@ namespace EXCreatePackage {
                         DrawArrowCap(g, nIndex, graphic_top_data.agpLineType.lineWidth, graphic_top_data.lineColor.fg.GetDisplayColor(), graphic_top_data.lineColor.bg.GetDisplayColor(), m_LinePointList[m_LinePointList.Count - 1], m_LinePointList[m_LinePointList.Count - 2]);
                     }
                 }
+                pen.Dispose();
+                bgpen.Dispose();
             }
             private void DrawArrowCap(Graphics g, int arrowType, int width, Color fg, Color bg, Point pt, Point ang) {
                 //長さ0
@@ -176,9 +178,11 @@ namespace EXCreatePackage {
 
                                 g.FillPolygon(Brush, points);
                                 g.DrawPolygon(pen, points);
+                                Brush.Dispose();
                             }
                             g.DrawLine(pen, pt, ptArrow1);
                             g.DrawLine(pen, pt, ptArrow2);
+                            pen.Dispose();
                         }
                         break;
                     case 4://菱形
@@ -203,12 +207,14 @@ namespace EXCreatePackage {
                                 points[3].X = pt.X - QuadRectLength;
                                 points[3].Y = pt.Y;
                                 g.FillPolygon(Brush, points);
+                                Brush.Dispose();
 
                             } else {
                                 Brush Brush = new SolidBrush(fg);
                                 int QuadRectLength = GetQuadRectLength(width + 1);
                                 Rectangle Rect = new Rectangle(pt.X - (QuadRectLength - 1) / 2, pt.Y - (QuadRectLength - 1) / 2, QuadRectLength, QuadRectLength);
                                 g.FillRectangle(Brush, Rect);
+                                Brush.Dispose();
                             }
                             return;
                         }
@@ -222,6 +228,7 @@ namespace EXCreatePackage {
                             int CircleLength = (width + 1) * 2 + 3;
                             Rectangle Rect = new Rectangle(pt.X - (CircleLength - 1) / 2, pt.Y - (CircleLength - 1) / 2, CircleLength, CircleLength);
                             g.FillEllipse(Brush, Rect);
+                            Brush.Dispose();
                         }
                         return;
                 }

@@ -74,6 +74,7 @@ namespace EXCreatePackage {
                     Color bg = graphic_top_data.fillColor.bg.GetDisplayColor();
                     Brush br = graphic_top_data.fillPattern.GetBrush(fg, bg);
                     g.FillRectangle(br, x1, y1, width, height);
+                    br.Dispose();
                 }
                 if (!graphic_top_data.lineColor.fg.IsTransparent()) {
                     // 前景色が ゆずます色でなければ根性で塗る
@@ -84,6 +85,8 @@ namespace EXCreatePackage {
 
                     Pen pen = graphic_top_data.agpLineType.GetLinePattern(graphic_top_data.lineColor.fg.GetDisplayColor());
                     g.DrawRectangle(pen, x1, y1, width, height);
+                    bgpen.Dispose();
+                    pen.Dispose();
                 }
             }
 

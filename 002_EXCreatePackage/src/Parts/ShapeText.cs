@@ -154,6 +154,8 @@ namespace EXCreatePackage.Parts
                     this.graphic_top_data.lineColor.bg.SetColor(line_back.bg.GetColor());
                     m_X = x;
                     m_Y = y;
+                    blackBrush.Dispose();
+                    whileBrush.Dispose();
 
                     // ビット系列化
                     int stride = ((bmp.Width + 15) / 16) * 2; // byte align
@@ -345,6 +347,7 @@ namespace EXCreatePackage.Parts
             {
                 System.Drawing.Brush blackBrush = new SolidBrush(this.graphic_top_data.lineColor.bg.GetDisplayColor());
                 g.FillRectangle(blackBrush, this.m_X, this.m_Y, size.Width, size.Height);
+                blackBrush.Dispose();
             }
 
             // 文字色のRGB
@@ -357,6 +360,9 @@ namespace EXCreatePackage.Parts
             // background 0 bits. The two BitBlt passes below use it as a mask.
             IntPtr hMemoryBmp = Win32.CreateBitmap(size.Width, size.Height, 1, 1, IntPtr.Zero);
             Win32.SelectObject(curDC, hMemoryBmp);
+            // A new bitmap's bits are undefined, and TextOut fills only the cells it draws, so the
+            // whole mask is cleared to 0 bits first.
+            Win32.BitBlt(curDC, 0, 0, size.Width, size.Height, curDC, 0, 0, Win32.BLACKNESS);
 
             IntPtr hFont = Win32.CreateFontIndirect(ref logFont);
             IntPtr hOldFont = Win32.SelectObject(curDC, hFont);
