@@ -236,14 +236,6 @@ Namespace PageWrapper
             'postionCheck
             log.logging("Line")
             log.loggingEnd()
-            ' Each non-polygon section was checked in the loop; these values repeat the last one.
-            ' If every section was a polygon they are still 0 and pass the check.
-            If posMoveX < 0 Or dpiWidth < posMoveX Or _
-               posMoveY < 0 Or dpiHeight < posMoveY Or _
-               posOutX < 0 Or dpiWidth < posOutX Or _
-               posOutY < 0 Or dpiHeight < posOutY Then
-                outOfFrame = True
-            End If
 
             Return True
 

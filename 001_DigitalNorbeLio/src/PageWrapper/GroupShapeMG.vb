@@ -306,14 +306,6 @@ Namespace PageWrapper
             obj.AddObject(groupDivLine)
             log.logging("Line")
             log.loggingEnd()
-            ' Each segment drawn as a line was checked in the loop, the last one again here. If
-            ' every segment went to the polygon converter, they are still 0.
-            If columnTopLeft < 0 Or dpiWidth < columnTopLeft Or _
-                rowTopLeft < 0 Or dpiHeight < rowTopLeft Or _
-                columnRightBottom < 0 Or dpiWidth < columnRightBottom Or _
-                rowRightBottom < 0 Or dpiHeight < rowRightBottom Then
-                outOfFrame = True
-            End If
             Return True
 
         End Function

@@ -179,12 +179,6 @@ Namespace PageWrapper
             log.logging("Line")
             log.loggingEnd()
 
-            ' Each part converted as a line was checked in the loop, the last one again here. If
-            ' every part became a polygon, x1 to y2 still hold 0.
-            If (x1 < 0 Or x1 > dpiWidth Or y1 < 0 Or y1 > dpiHeight) Or _
-                (x2 < 0 Or x2 > dpiWidth Or y2 < 0 Or y2 > dpiHeight) Then
-                outOfFrame = True
-            End If
             Return True
 
         End Function

@@ -125,11 +125,6 @@ Namespace PageWrapper
       obj.AddObject(dgroup)
       log.logging("Line")
       log.loggingEnd()
-      ' Each segment was checked in the loop; the coordinates left over from it are checked again.
-      If (posX < 0 Or dpiWidth < posX) Or (posY < 0 Or dpiHeight < posY) _
-         Or (posX2 < 0 Or dpiWidth < posX2) Or (posY2 < 0 Or dpiHeight < posY2) Then
-        outOfFrame = True
-      End If
       Return True
     End Function
 
