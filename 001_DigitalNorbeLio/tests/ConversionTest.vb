@@ -80,7 +80,7 @@ Public Class ConversionTest
         Return part.GetType().Name
     End Function
 
-    Private Shared Function Cell(ByVal shape As Shape, ByVal section As Short, ByVal row As Short, ByVal column As Short) As TheCell
+    Private Shared Function Cell(ByVal shape As Shape, ByVal section As Short, ByVal row As Short, ByVal column As Short) As Cell
         Return shape.CellsSRC(section, row, column)
     End Function
 

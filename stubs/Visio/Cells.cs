@@ -1,4 +1,4 @@
-// Stands in for Visio's ShapeSheet cells (Visio is not to be had here): TheCell, the rows and
+// Stands in for Visio's ShapeSheet cells (Visio is not to be had here): Cell, the rows and
 // sections that hold cells, the rows Visio gives a shape with their default formulas, and a tiny
 // formula evaluator. Internal units are inches and radians.
 
@@ -10,7 +10,7 @@ using System.Text.RegularExpressions;
 namespace Microsoft.Office.Interop.Visio
 {
     /// <summary>One ShapeSheet cell. It keeps the formula it was given and computes its result from it.</summary>
-    public sealed class TheCell
+    public sealed class Cell
     {
         private readonly Shape shape;
         private readonly CellKind kind;
@@ -19,7 +19,7 @@ namespace Microsoft.Office.Interop.Visio
         private double? result;
         private bool evaluating;
 
-        internal TheCell(Shape shape, Row row, CellKind kind, string formula)
+        internal Cell(Shape shape, Row row, CellKind kind, string formula)
         {
             this.shape = shape;
             Row = row;
@@ -144,9 +144,9 @@ namespace Microsoft.Office.Interop.Visio
             }
         }
 
-        internal TheCell CopyTo(Shape owner, Row row)
+        internal Cell CopyTo(Shape owner, Row row)
         {
-            var copy = new TheCell(owner, row, kind, formula);
+            var copy = new Cell(owner, row, kind, formula);
             copy.result = result;
             return copy;
         }
@@ -166,21 +166,21 @@ namespace Microsoft.Office.Interop.Visio
         {
             Tag = tag;
             Name = name;
-            Cells = new SortedDictionary<short, TheCell>();
+            Cells = new SortedDictionary<short, Cell>();
         }
 
         internal short Tag { get; private set; }
 
         internal string Name { get; private set; }
 
-        internal SortedDictionary<short, TheCell> Cells { get; private set; }
+        internal SortedDictionary<short, Cell> Cells { get; private set; }
 
         internal static Row Create(Shape shape, RowDef definition, string name)
         {
             var row = new Row(definition.Tag, name);
             foreach (CellDef cell in definition.Cells)
             {
-                row.Cells.Add(cell.Index, new TheCell(shape, row, cell.Kind, cell.Formula));
+                row.Cells.Add(cell.Index, new Cell(shape, row, cell.Kind, cell.Formula));
             }
             return row;
         }
@@ -188,7 +188,7 @@ namespace Microsoft.Office.Interop.Visio
         internal Row CopyTo(Shape owner)
         {
             var copy = new Row(Tag, Name);
-            foreach (KeyValuePair<short, TheCell> cell in Cells)
+            foreach (KeyValuePair<short, Cell> cell in Cells)
             {
                 copy.Cells.Add(cell.Key, cell.Value.CopyTo(owner, copy));
             }

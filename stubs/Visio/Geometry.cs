@@ -146,7 +146,7 @@ namespace Microsoft.Office.Interop.Visio
         /// Width (the length), Angle (the direction) and the pin; setting the transform moves the
         /// endpoints.
         /// </summary>
-        internal void OnCellChanged(TheCell cell)
+        internal void OnCellChanged(Cell cell)
         {
             Row endpoints;
             if (keepingInStep || !objectRows.TryGetValue((short)VisRowIndices.visRowXForm1D, out endpoints))

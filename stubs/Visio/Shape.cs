@@ -150,9 +150,9 @@ namespace Microsoft.Office.Interop.Visio
             }
         }
 
-        public TheCell CellsSRC(short Section, short Row, short Column)
+        public Cell CellsSRC(short Section, short Row, short Column)
         {
-            TheCell cell = FindCell(Section, Row, Column);
+            Cell cell = FindCell(Section, Row, Column);
             if (cell == null)
             {
                 throw new ArgumentException("The shape has no cell " + Section + "/" + Row + "/" + Column + ".");
@@ -161,9 +161,9 @@ namespace Microsoft.Office.Interop.Visio
         }
 
         /// <summary>A cell by its ShapeSheet name, e.g. "PinX", "Char.Size" or "User.ShapeKind".</summary>
-        public TheCell Cells(string localeSpecificCellName)
+        public Cell Cells(string localeSpecificCellName)
         {
-            TheCell cell = FindCell(localeSpecificCellName);
+            Cell cell = FindCell(localeSpecificCellName);
             if (cell == null)
             {
                 throw new ArgumentException("The shape has no cell " + localeSpecificCellName + ".");
@@ -354,10 +354,10 @@ namespace Microsoft.Office.Interop.Visio
             return row;
         }
 
-        private TheCell FindCell(short sectionIndex, short rowIndex, short cellIndex)
+        private Cell FindCell(short sectionIndex, short rowIndex, short cellIndex)
         {
             Row row = FindRow(sectionIndex, rowIndex);
-            TheCell cell;
+            Cell cell;
             return row != null && row.Cells.TryGetValue(cellIndex, out cell) ? cell : null;
         }
 
@@ -377,7 +377,7 @@ namespace Microsoft.Office.Interop.Visio
             return null;
         }
 
-        private TheCell FindCell(string name)
+        private Cell FindCell(string name)
         {
             if (string.IsNullOrEmpty(name))
             {

@@ -57,14 +57,14 @@ Namespace PageWrapper
         ''' </summary>
         Public Property PageWidth() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                             Visio.VisSectionIndices.visSectionObject, _
                             Visio.VisRowIndices.visRowPage, _
                             Visio.VisCellIndices.visPageWidth)
                 cPageWidth.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                             Visio.VisSectionIndices.visSectionObject, _
                             Visio.VisRowIndices.visRowPage, _
                             Visio.VisCellIndices.visPageWidth)
@@ -74,14 +74,14 @@ Namespace PageWrapper
 
         Public Property PageHeight() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPage, _
                                     Visio.VisCellIndices.visPageHeight)
                 cPageWidth.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPage, _
                                     Visio.VisCellIndices.visPageHeight)
@@ -95,14 +95,14 @@ Namespace PageWrapper
         ''' </summary>
         Public Property XRulerOrigin() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visXRulerOrigin)
                 cPageWidth.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                    Visio.VisSectionIndices.visSectionObject, _
                                    Visio.VisRowIndices.visRowRulerGrid, _
                                    Visio.VisCellIndices.visXRulerOrigin)
@@ -112,14 +112,14 @@ Namespace PageWrapper
 
         Public Property XGridOrigin() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visXGridOrigin)
                 cPageWidth.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visXGridOrigin)
@@ -129,14 +129,14 @@ Namespace PageWrapper
 
         Public Property YRulerOrigin() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visYRulerOrigin)
                 cPageWidth.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visYRulerOrigin)
@@ -147,7 +147,7 @@ Namespace PageWrapper
 
         Public Property YGridOrigin() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visYGridOrigin)
@@ -155,7 +155,7 @@ Namespace PageWrapper
 
             End Set
             Get
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visYGridOrigin)
@@ -167,7 +167,7 @@ Namespace PageWrapper
             Set(ByVal value As Boolean)
                 ' The cell is written as a formula, so value.ToString() stores the text "True" or
                 ' "False" rather than a number.
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPrintProperties, _
                                     Visio.VisCellIndices.visPrintPropertiesOnPage)
@@ -175,7 +175,7 @@ Namespace PageWrapper
             End Set
             Get
                 ' Any nonzero result counts as on page, not only 1.
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPrintProperties, _
                                     Visio.VisCellIndices.visPrintPropertiesOnPage)
@@ -190,14 +190,14 @@ Namespace PageWrapper
         ''' </summary>
         Public Property PrintPageOrientation() As Visio.VisCellVals
             Set(ByVal value As Visio.VisCellVals)
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPrintProperties, _
                                     Visio.VisCellIndices.visPrintPropertiesPageOrientation)
                 cPageWidth.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.TheCell = mPage.PageSheet.CellsSRC( _
+                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPrintProperties, _
                                     Visio.VisCellIndices.visPrintPropertiesPageOrientation)

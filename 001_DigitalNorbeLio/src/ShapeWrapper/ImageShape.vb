@@ -31,7 +31,7 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property Transparency() As Integer
             Get
-                Dim cFillTransparency As Visio.TheCell = MyBase.mShape.CellsSRC( _
+                Dim cFillTransparency As Visio.Cell = MyBase.mShape.CellsSRC( _
                                                     Visio.VisSectionIndices.visSectionObject, _
                                                     Visio.VisRowIndices.visRowImage, _
                                                     Visio.VisCellIndices.visImageTransparency)

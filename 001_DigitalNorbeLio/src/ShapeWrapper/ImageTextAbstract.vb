@@ -75,14 +75,14 @@ Namespace ShapeWrapper
         ''' </summary>
         Public Property PinX() As Double
             Set(ByVal value As Double)
-                Dim cPinX As Visio.TheCell = mShape.CellsSRC( _
+                Dim cPinX As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormPinX)
                 cPinX.ResultIUForce = value
             End Set
             Get
-                Dim cPinX As Visio.TheCell = mShape.CellsSRC( _
+                Dim cPinX As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormPinX)
@@ -92,14 +92,14 @@ Namespace ShapeWrapper
 
         Public Property PinY() As Double
             Set(ByVal value As Double)
-                Dim cPinY As Visio.TheCell = mShape.CellsSRC( _
+                Dim cPinY As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormPinY)
                 cPinY.ResultIUForce = value
             End Set
             Get
-                Dim cPinY As Visio.TheCell = mShape.CellsSRC( _
+                Dim cPinY As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormPinY)
@@ -109,14 +109,14 @@ Namespace ShapeWrapper
 
         Public Property LocPinX() As Double
             Set(ByVal value As Double)
-                Dim cLocPinX As Visio.TheCell = mShape.CellsSRC( _
+                Dim cLocPinX As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormLocPinX)
                 cLocPinX.ResultIUForce = value
             End Set
             Get
-                Dim cLocPinX As Visio.TheCell = mShape.CellsSRC( _
+                Dim cLocPinX As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormLocPinX)
@@ -126,14 +126,14 @@ Namespace ShapeWrapper
 
         Public Property LocPinY() As Double
             Set(ByVal value As Double)
-                Dim cLocPinY As Visio.TheCell = mShape.CellsSRC( _
+                Dim cLocPinY As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormLocPinY)
                 cLocPinY.ResultIUForce = value
             End Set
             Get
-                Dim cLocPinY As Visio.TheCell = mShape.CellsSRC( _
+                Dim cLocPinY As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormLocPinY)
@@ -146,14 +146,14 @@ Namespace ShapeWrapper
         ''' </summary>
         Public Property Width() As Double
             Set(ByVal value As Double)
-                Dim cWidth As Visio.TheCell = mShape.CellsSRC( _
+                Dim cWidth As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormWidth)
                 cWidth.ResultIUForce = value
             End Set
             Get
-                Dim cWidth As Visio.TheCell = mShape.CellsSRC( _
+                Dim cWidth As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormWidth)
@@ -163,14 +163,14 @@ Namespace ShapeWrapper
 
         Public Property Height() As Double
             Set(ByVal value As Double)
-                Dim cHeight As Visio.TheCell = mShape.CellsSRC( _
+                Dim cHeight As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormHeight)
                 cHeight.ResultIUForce = value
             End Set
             Get
-                Dim cHeight As Visio.TheCell = mShape.CellsSRC( _
+                Dim cHeight As Visio.Cell = mShape.CellsSRC( _
                         Visio.VisSectionIndices.visSectionObject, _
                         Visio.VisRowIndices.visRowXFormOut, _
                         Visio.VisCellIndices.visXFormHeight)

@@ -26,14 +26,14 @@ Namespace ShapeWrapper
         ''' </summary>
         Public Property BeginX() As Double
             Set(ByVal value As Double)
-                Dim cBeginX As Visio.TheCell = MyBase.mShape.CellsSRC( _
+                Dim cBeginX As Visio.Cell = MyBase.mShape.CellsSRC( _
                             Visio.VisSectionIndices.visSectionObject, _
                             Visio.VisRowIndices.visRowXForm1D, _
                             Visio.VisCellIndices.vis1DBeginX)
                 cBeginX.ResultIUForce = value
             End Set
             Get
-                Dim cBeginX As Visio.TheCell = MyBase.mShape.CellsSRC( _
+                Dim cBeginX As Visio.Cell = MyBase.mShape.CellsSRC( _
                             Visio.VisSectionIndices.visSectionObject, _
                             Visio.VisRowIndices.visRowXForm1D, _
                             Visio.VisCellIndices.vis1DBeginX)
@@ -43,14 +43,14 @@ Namespace ShapeWrapper
 
         Public Property BeginY() As Double
             Set(ByVal value As Double)
-                Dim cBeginY As Visio.TheCell = MyBase.mShape.CellsSRC( _
+                Dim cBeginY As Visio.Cell = MyBase.mShape.CellsSRC( _
                             Visio.VisSectionIndices.visSectionObject, _
                             Visio.VisRowIndices.visRowXForm1D, _
                             Visio.VisCellIndices.vis1DBeginY)
                 cBeginY.ResultIUForce = value
             End Set
             Get
-                Dim cBeginY As Visio.TheCell = MyBase.mShape.CellsSRC( _
+                Dim cBeginY As Visio.Cell = MyBase.mShape.CellsSRC( _
                             Visio.VisSectionIndices.visSectionObject, _
                             Visio.VisRowIndices.visRowXForm1D, _
                             Visio.VisCellIndices.vis1DBeginY)
@@ -64,14 +64,14 @@ Namespace ShapeWrapper
         ''' </summary>
         Public Property EndX() As Double
             Set(ByVal value As Double)
-                Dim cEndX As Visio.TheCell = MyBase.mShape.CellsSRC( _
+                Dim cEndX As Visio.Cell = MyBase.mShape.CellsSRC( _
                             Visio.VisSectionIndices.visSectionObject, _
                             Visio.VisRowIndices.visRowXForm1D, _
                             Visio.VisCellIndices.vis1DEndX)
                 cEndX.ResultIUForce = value
             End Set
             Get
-                Dim cEndX As Visio.TheCell = MyBase.mShape.CellsSRC( _
+                Dim cEndX As Visio.Cell = MyBase.mShape.CellsSRC( _
                             Visio.VisSectionIndices.visSectionObject, _
                             Visio.VisRowIndices.visRowXForm1D, _
                             Visio.VisCellIndices.vis1DEndX)
@@ -81,14 +81,14 @@ Namespace ShapeWrapper
 
         Public Property EndY() As Double
             Set(ByVal value As Double)
-                Dim cEndY As Visio.TheCell = MyBase.mShape.CellsSRC( _
+                Dim cEndY As Visio.Cell = MyBase.mShape.CellsSRC( _
                             Visio.VisSectionIndices.visSectionObject, _
                             Visio.VisRowIndices.visRowXForm1D, _
                             Visio.VisCellIndices.vis1DEndY)
                 cEndY.ResultIUForce = value
             End Set
             Get
-                Dim cEndY As Visio.TheCell = MyBase.mShape.CellsSRC( _
+                Dim cEndY As Visio.Cell = MyBase.mShape.CellsSRC( _
                             Visio.VisSectionIndices.visSectionObject, _
                             Visio.VisRowIndices.visRowXForm1D, _
                             Visio.VisCellIndices.vis1DEndY)

@@ -16,7 +16,7 @@ Namespace ShapeWrapper
             '1.変数、定数の初期化
         End Sub
 
-        Private Function CharacterCell(ByVal cell As Visio.VisCellIndices) As Visio.TheCell
+        Private Function CharacterCell(ByVal cell As Visio.VisCellIndices) As Visio.Cell
             Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionCharacter, _
                                    Visio.VisRowIndices.visRowCharacter, cell)
         End Function
