@@ -1,4 +1,4 @@
-Imports VTool = Microsoft.Office.Interop.Visio
+Imports Visio = Microsoft.Office.Interop.Visio
 
 Namespace ShapeWrapper
     ''' <summary>
@@ -7,18 +7,18 @@ Namespace ShapeWrapper
     ''' into the codes of the screen design tool.
     ''' </summary>
     Friend MustInherit Class ShapeAbstract
-        Protected mShape As VTool.Shape
+        Protected mShape As Visio.Shape
         Protected Geometry As Integer = 0
         ''' <summary>
         ''' geometry selects the section (10 + geometry) whose component row the colour and
         ''' transparency properties read.
         ''' </summary>
-        Sub New(ByVal shape As VTool.Shape, ByVal geometry As Integer)
+        Sub New(ByVal shape As Visio.Shape, ByVal geometry As Integer)
             mShape = shape
             Me.Geometry = geometry
         End Sub
 
-        ReadOnly Property Shape() As VTool.Shape
+        ReadOnly Property Shape() As Visio.Shape
             Get
                 Return mShape
             End Get
@@ -58,7 +58,7 @@ Namespace ShapeWrapper
         ''' the split-line and single-point tests, and PathCheck turns off one of the single-point
         ''' tests.
         ''' </summary>
-        Overloads Public Shared Function GetShapeKind(ByVal shape As VTool.Shape, Optional ByVal GeometryNumber As Integer = 0, Optional ByVal NotGroupCheck As Boolean = False, Optional ByVal PathCount As Integer = 1, Optional ByVal PathCheck As Boolean = False) As ShapeKind
+        Overloads Public Shared Function GetShapeKind(ByVal shape As Visio.Shape, Optional ByVal GeometryNumber As Integer = 0, Optional ByVal NotGroupCheck As Boolean = False, Optional ByVal PathCount As Integer = 1, Optional ByVal PathCheck As Boolean = False) As ShapeKind
 
             '図形がDPIプロパティをもつ場合 - 初期設定にてDPIが設定されている可能性が高い
             If shape.CellExists("User.ShapeKind", 0) = -1 Then
@@ -73,7 +73,7 @@ Namespace ShapeWrapper
             End If
 
             '辺要素を持たない図形の場合 - 辺の線間からは子図形、親図形判断でのグルーピング無し
-            If shape.CellsSRCExists(VTool.VisSectionIndices.visSectionObject, VTool.VisRowIndices.visRowForeign, VTool.VisCellIndices.visFrgnImgWidth, 0) = -1 Then
+            If shape.CellsSRCExists(Visio.VisSectionIndices.visSectionObject, Visio.VisRowIndices.visRowForeign, Visio.VisCellIndices.visFrgnImgWidth, 0) = -1 Then
                 Return ShapeKind.ImageShape
             End If
 
@@ -165,7 +165,7 @@ Namespace ShapeWrapper
                 Case 143
                     ' Width and height are compared in whole millimetres, the unit of the parts.
                     ' For example, 2.3 in and 2.4 in give 58 and 61, so the shape is an ellipse.
-                    If CInt(shape.CellsSRC(VTool.VisSectionIndices.visSectionObject, VTool.VisRowIndices.visRowXFormOut, VTool.VisCellIndices.visXFormWidth).ResultIU * 25.4) = CInt(shape.CellsSRC(VTool.VisSectionIndices.visSectionObject, VTool.VisRowIndices.visRowXFormOut, VTool.VisCellIndices.visXFormHeight).ResultIU * 25.4) Then
+                    If CInt(shape.CellsSRC(Visio.VisSectionIndices.visSectionObject, Visio.VisRowIndices.visRowXFormOut, Visio.VisCellIndices.visXFormWidth).ResultIU * 25.4) = CInt(shape.CellsSRC(Visio.VisSectionIndices.visSectionObject, Visio.VisRowIndices.visRowXFormOut, Visio.VisCellIndices.visXFormHeight).ResultIU * 25.4) Then
                         Return ShapeKind.CircleShape
                     Else
                         Return ShapeKind.EllipseShape
@@ -177,7 +177,7 @@ Namespace ShapeWrapper
 
         End Function
 
-        Overloads Public Shared Function IsText(ByVal shape As VTool.Shape) As Boolean
+        Overloads Public Shared Function IsText(ByVal shape As Visio.Shape) As Boolean
 
             If shape.Characters.Text.ToString <> "" Then
                 Return True
@@ -186,7 +186,7 @@ Namespace ShapeWrapper
 
         End Function
 
-        Overloads Public Shared Function StartEndPointMatch(ByVal shape As VTool.Shape, Optional ByVal GeometryNumber As Integer = 0) As Boolean
+        Overloads Public Shared Function StartEndPointMatch(ByVal shape As Visio.Shape, Optional ByVal GeometryNumber As Integer = 0) As Boolean
             Dim geomPoints As ArrayList = ShapeAbstract.GetGeometryListXY(shape, GeometryNumber)
 
             ' Coordinates are floored at 1/25,400,000 inch, i.e. one nanometre, so the first and
@@ -217,7 +217,7 @@ Namespace ShapeWrapper
             Return False
         End Function
 
-        Overloads Public Shared Function CheckTetragon(ByVal shape As VTool.Shape, Optional ByVal GeometryNumber As Integer = 0) As Boolean
+        Overloads Public Shared Function CheckTetragon(ByVal shape As Visio.Shape, Optional ByVal GeometryNumber As Integer = 0) As Boolean
             Dim geomPoints As ArrayList = ShapeAbstract.GetGeometryListXY(shape, GeometryNumber)
 
             ' With points p0..p3 at indices (0,1),(2,3),(4,5),(6,7), this requires p0-p1 and p2-p3
@@ -235,7 +235,7 @@ Namespace ShapeWrapper
 
         End Function
 
-        Overloads Public Shared Function GetGeometryListXY(ByVal shape As VTool.Shape, Optional ByVal GeometryNumber As Integer = 0) As ArrayList
+        Overloads Public Shared Function GetGeometryListXY(ByVal shape As Visio.Shape, Optional ByVal GeometryNumber As Integer = 0) As ArrayList
 
             Dim GeometryList As New ArrayList
             ' Geometry sections are addressed as section 10 plus the geometry number. Row 0 is the
@@ -247,8 +247,8 @@ Namespace ShapeWrapper
 
             For geomCounter = 0 To geomCount - 2
                 ' The result is flat, two entries per row: x0, y0, x1, y1, … in internal units.
-                GeometryList.Add(shape.CellsSRC(projectGeomCount, 1 + geomCounter, VTool.VisCellIndices.visX).ResultIU)
-                GeometryList.Add(shape.CellsSRC(projectGeomCount, 1 + geomCounter, VTool.VisCellIndices.visY).ResultIU)
+                GeometryList.Add(shape.CellsSRC(projectGeomCount, 1 + geomCounter, Visio.VisCellIndices.visX).ResultIU)
+                GeometryList.Add(shape.CellsSRC(projectGeomCount, 1 + geomCounter, Visio.VisCellIndices.visY).ResultIU)
             Next
 
             Return GeometryList
@@ -259,13 +259,13 @@ Namespace ShapeWrapper
         ''' shows) in the coordinates of the shape's parent, as Visio's Path.Points gives it: one
         ''' point per row, an ellipse as a polyline within a hundredth of an inch.
         ''' </summary>
-        Overloads Public Shared Function GetShapePaths(ByVal shape As VTool.Shape, ByVal pathNumber As Integer) As ArrayList
+        Overloads Public Shared Function GetShapePaths(ByVal shape As Visio.Shape, ByVal pathNumber As Integer) As ArrayList
             Dim xy() As Double = Nothing
             shape.Paths.Item(pathNumber).Points(0.01, xy)
             Return New ArrayList(xy)
         End Function
 
-        Overloads Public Shared Function GetGeomeryTypeList(ByVal shape As VTool.Shape, Optional ByVal GeometryNumber As Integer = 0) As ArrayList
+        Overloads Public Shared Function GetGeomeryTypeList(ByVal shape As Visio.Shape, Optional ByVal GeometryNumber As Integer = 0) As ArrayList
             Dim GeometryList As New ArrayList
             Dim projectGeomCount As Short = 10 + GeometryNumber
             Dim geomCounter As Integer
@@ -309,9 +309,9 @@ Namespace ShapeWrapper
             Return geometryDivTypeList
         End Function
 
-        Overloads Public Shared Function IsNoFill(ByVal shape As VTool.Shape, Optional ByVal geometryNumber As Integer = 0) As Boolean
+        Overloads Public Shared Function IsNoFill(ByVal shape As Visio.Shape, Optional ByVal geometryNumber As Integer = 0) As Boolean
             ' Math.Abs(visTrue) is 1, the value the NoFill cell holds when it is set.
-            If shape.CellsSRC(10 + geometryNumber, VTool.VisRowIndices.visRowComponent, VTool.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Then
+            If shape.CellsSRC(10 + geometryNumber, Visio.VisRowIndices.visRowComponent, Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
                 Return True
             End If
 
@@ -334,7 +334,7 @@ Namespace ShapeWrapper
         ''' under its number as a string. Its value is the 1-based position in section order.
         ''' Hashtable.Add throws if the caller's table already holds that key.
         ''' </summary>
-        Public Shared Function GetReverseGeometryPairsHash(ByVal shape As VTool.Shape, ByRef GeometryList As Hashtable) As ArrayList
+        Public Shared Function GetReverseGeometryPairsHash(ByVal shape As Visio.Shape, ByRef GeometryList As Hashtable) As ArrayList
             Dim forwardGeometryCount As Integer = 1
 
             Const NoFillOn As Boolean = True
@@ -391,7 +391,7 @@ Namespace ShapeWrapper
             Return gemotryRight
         End Function
 
-        Overloads Public Shared Function ConvertPathsToXYtoPage(ByVal parentShape As VTool.Shape, ByVal linePaths As ArrayList) As ArrayList
+        Overloads Public Shared Function ConvertPathsToXYtoPage(ByVal parentShape As Visio.Shape, ByVal linePaths As ArrayList) As ArrayList
             Dim xyToPageCount As Integer = 0
             Dim xyPage As New ArrayList
 
@@ -464,9 +464,9 @@ Namespace ShapeWrapper
 #Region "Line"
         Public ReadOnly Property LinePatternProEX() As Integer
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                VTool.VisRowIndices.visRowLine, _
-                                VTool.VisCellIndices.visLinePattern).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                Visio.VisRowIndices.visRowLine, _
+                                Visio.VisCellIndices.visLinePattern).ResultIU = 0 Then
 
 
                     ' Pattern 0 returns 0 here, and pattern 1 also maps to 0 below, so the two
@@ -481,17 +481,17 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property LinePattern() As Integer
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                  VTool.VisRowIndices.visRowLine, _
-                  VTool.VisCellIndices.visLinePattern).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                  Visio.VisRowIndices.visRowLine, _
+                  Visio.VisCellIndices.visLinePattern).ResultIU = 0 Then
 
                     Return 0
 
                 Else
 
-                    Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                           VTool.VisRowIndices.visRowLine, _
-                                           VTool.VisCellIndices.visLinePattern).ResultIU
+                    Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                           Visio.VisRowIndices.visRowLine, _
+                                           Visio.VisCellIndices.visLinePattern).ResultIU
                 End If
 
             End Get
@@ -500,9 +500,9 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property LineWeightProEX() As Integer
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                            VTool.VisRowIndices.visRowLine, _
-                          VTool.VisCellIndices.visLineWeight).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                            Visio.VisRowIndices.visRowLine, _
+                          Visio.VisCellIndices.visLineWeight).ResultIU = 0 Then
 
                     Return 0
                 Else
@@ -514,9 +514,9 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property LineWeight() As Double
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineWeight).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineWeight).ResultIU = 0 Then
 
 
                     Return 0
@@ -525,9 +525,9 @@ Namespace ShapeWrapper
                     '画面上プロパティで表示される「幅」
                     '単位はインチ 72ポイント/1インチ
                     Dim linewidth_inch As Double
-                    linewidth_inch = mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                                     VTool.VisRowIndices.visRowLine, _
-                                                     VTool.VisCellIndices.visLineWeight).ResultIU
+                    linewidth_inch = mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                                     Visio.VisRowIndices.visRowLine, _
+                                                     Visio.VisCellIndices.visLineWeight).ResultIU
 
                     ' Internal units are inches, so multiplying by 72 gives points: 0.01 in
                     ' becomes 0.72 pt.
@@ -539,12 +539,12 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property LineBeginEndArrowProEX() As Integer
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineBeginArrow).ResultIU = 0 And _
-                    mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineEndArrow).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineBeginArrow).ResultIU = 0 And _
+                    mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineEndArrow).ResultIU = 0 Then
 
                     Return 0
                 Else
@@ -555,15 +555,15 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property LineBeginArrow() As Integer
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineBeginArrow).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineBeginArrow).ResultIU = 0 Then
 
                     Return 0
                 Else
-                    Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineBeginArrow).ResultIU
+                    Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineBeginArrow).ResultIU
                 End If
 
             End Get
@@ -571,15 +571,15 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property LineEndArrow() As Integer
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineEndArrow).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineEndArrow).ResultIU = 0 Then
 
                     Return 0
                 Else
-                    Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineEndArrow).ResultIU
+                    Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineEndArrow).ResultIU
 
                 End If
 
@@ -588,12 +588,12 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property LineArrowTypeProEX() As Integer
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineBeginArrow).ResultIU = 0 And _
-                    mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineEndArrow).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineBeginArrow).ResultIU = 0 And _
+                    mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineEndArrow).ResultIU = 0 Then
 
                     Return 0
                 Else
@@ -777,9 +777,9 @@ Namespace ShapeWrapper
 #Region "Fill"
         Public ReadOnly Property FillPatternProEX() As Integer
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowFill, _
-                                   VTool.VisCellIndices.visFillPattern).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowFill, _
+                                   Visio.VisCellIndices.visFillPattern).ResultIU = 0 Then
 
                     Return 0
                 Else
@@ -790,15 +790,15 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property FillPattern() As Integer
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowFill, _
-                                   VTool.VisCellIndices.visFillPattern).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowFill, _
+                                   Visio.VisCellIndices.visFillPattern).ResultIU = 0 Then
 
                     Return 0
                 Else
-                    Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                           VTool.VisRowIndices.visRowFill, _
-                                           VTool.VisCellIndices.visFillPattern).ResultIU
+                    Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                           Visio.VisRowIndices.visRowFill, _
+                                           Visio.VisCellIndices.visFillPattern).ResultIU
                 End If
             End Get
         End Property
@@ -840,7 +840,7 @@ Namespace ShapeWrapper
 #End Region
 
         Private Function visioColorToUInt(ByVal colorIndex As Integer) As UInteger
-            Dim color As VTool.Color
+            Dim color As Visio.Color
 
             If mShape.Document.Colors.Count - 1 < colorIndex Then
                 color = mShape.Document.Colors(1)
@@ -866,11 +866,11 @@ Namespace ShapeWrapper
                 ' Geometry, i.e. the section given to the constructor (the first one by default).
                 ' Pattern and colour come from the shape-wide Object section.
                 If mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Or _
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
                     mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoLine).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Then
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoLine).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
                     ' 67108864 is returned whenever the line is hidden, switched off or has
                     ' pattern 0. It is above 16777215, the largest value visioColorToUInt can
@@ -879,16 +879,16 @@ Namespace ShapeWrapper
                 End If
 
 
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLinePattern).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLinePattern).ResultIU = 0 Then
 
                     Return 67108864
 
                 Else
-                    Return visioColorToUInt(mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                                            VTool.VisRowIndices.visRowLine, _
-                                                            VTool.VisCellIndices.visLineColor).ResultIU)
+                    Return visioColorToUInt(mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                                            Visio.VisRowIndices.visRowLine, _
+                                                            Visio.VisCellIndices.visLineColor).ResultIU)
                 End If
             End Get
         End Property
@@ -896,18 +896,18 @@ Namespace ShapeWrapper
         Public ReadOnly Property FillColor() As UInteger
             Get
                 If mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Or _
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
                     mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Then
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
                     Return 67108864
                 End If
 
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowFill, _
-                                   VTool.VisCellIndices.visFillPattern).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowFill, _
+                                   Visio.VisCellIndices.visFillPattern).ResultIU = 0 Then
 
                     Return 67108864
                 Else
@@ -916,13 +916,13 @@ Namespace ShapeWrapper
                     ' the background colour is. FillPatternColor takes the opposite cell in each
                     ' case.
                     If FillPattern > 1 Then
-                        Return visioColorToUInt(mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                                          VTool.VisRowIndices.visRowFill, _
-                                                         VTool.VisCellIndices.visFillBkgnd).ResultIU)
+                        Return visioColorToUInt(mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                                          Visio.VisRowIndices.visRowFill, _
+                                                         Visio.VisCellIndices.visFillBkgnd).ResultIU)
                     Else
-                        Return visioColorToUInt(mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                                          VTool.VisRowIndices.visRowFill, _
-                                                         VTool.VisCellIndices.visFillForegnd).ResultIU)
+                        Return visioColorToUInt(mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                                          Visio.VisRowIndices.visRowFill, _
+                                                         Visio.VisCellIndices.visFillForegnd).ResultIU)
                     End If
 
                 End If
@@ -932,30 +932,30 @@ Namespace ShapeWrapper
         Public ReadOnly Property FillPatternColor() As UInteger
             Get
                 If mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Or _
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
                     mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Then
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
                     Return 67108864
                 End If
 
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowFill, _
-                                   VTool.VisCellIndices.visFillPattern).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowFill, _
+                                   Visio.VisCellIndices.visFillPattern).ResultIU = 0 Then
 
                     Return 67108864
                 Else
 
                     If FillPattern > 1 Then
-                        Return visioColorToUInt(mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                                           VTool.VisRowIndices.visRowFill, _
-                                                          VTool.VisCellIndices.visFillForegnd).ResultIU)
+                        Return visioColorToUInt(mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                                           Visio.VisRowIndices.visRowFill, _
+                                                          Visio.VisCellIndices.visFillForegnd).ResultIU)
                     Else
-                        Return visioColorToUInt(mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                                           VTool.VisRowIndices.visRowFill, _
-                                                          VTool.VisCellIndices.visFillBkgnd).ResultIU)
+                        Return visioColorToUInt(mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                                           Visio.VisRowIndices.visRowFill, _
+                                                          Visio.VisCellIndices.visFillBkgnd).ResultIU)
                     End If
                 End If
             End Get
@@ -964,18 +964,18 @@ Namespace ShapeWrapper
         Public ReadOnly Property FillForeGroundTrans() As Integer
             Get
                 If mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Or _
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
                     mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Then
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
                     Return 100
                 End If
 
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowFill, _
-                                   VTool.VisCellIndices.visFillForegndTrans).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowFill, _
+                                   Visio.VisCellIndices.visFillForegndTrans).ResultIU = 0 Then
 
                     Return 0
                 Else
@@ -988,18 +988,18 @@ Namespace ShapeWrapper
             Get
 
                 If mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Or _
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
                     mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Then
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
                     Return 100
                 End If
 
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowFill, _
-                                   VTool.VisCellIndices.visFillBkgndTrans).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowFill, _
+                                   Visio.VisCellIndices.visFillBkgndTrans).ResultIU = 0 Then
 
                     Return 0
                 Else
@@ -1011,18 +1011,18 @@ Namespace ShapeWrapper
         Public ReadOnly Property LineTransparent() As Integer
             Get
                 If mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Or _
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
                     mShape.CellsSRC(10 + Geometry, _
-                                   VTool.VisRowIndices.visRowComponent, _
-                                   VTool.VisCellIndices.visCompNoLine).ResultIU = Math.Abs(CShort(VTool.VisBoolean.visTrue)) Then
+                                   Visio.VisRowIndices.visRowComponent, _
+                                   Visio.VisCellIndices.visCompNoLine).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
                     Return 100
                 End If
 
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineColorTrans).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineColorTrans).ResultIU = 0 Then
 
                     Return 0
                 Else
@@ -1033,9 +1033,9 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property LineRoundingProEX() As Integer
             Get
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineRounding).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineRounding).ResultIU = 0 Then
 
                     Return 0
                 Else
@@ -1050,25 +1050,25 @@ Namespace ShapeWrapper
             Get
                 ' The millimetre value is rounded into an Integer: 0.125 in is 3.175 mm and
                 ' returns 3.
-                If mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowLine, _
-                                   VTool.VisCellIndices.visLineRounding).ResultIU = 0 Then
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowLine, _
+                                   Visio.VisCellIndices.visLineRounding).ResultIU = 0 Then
 
                     Return 0
                 Else
                     '単位Inch To mm
-                    Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                    VTool.VisRowIndices.visRowLine, _
-                                    VTool.VisCellIndices.visLineRounding).ResultIU * 25.4
+                    Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                    Visio.VisRowIndices.visRowLine, _
+                                    Visio.VisCellIndices.visLineRounding).ResultIU * 25.4
 
                 End If
             End Get
             Set(ByVal value As Integer)
                 ' FormulaForce writes even a guarded cell. The value is taken as whole
                 ' millimetres.
-                mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                      VTool.VisRowIndices.visRowLine, _
-                      VTool.VisCellIndices.visLineRounding).FormulaForce = (value & " mm")
+                mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                      Visio.VisRowIndices.visRowLine, _
+                      Visio.VisCellIndices.visLineRounding).FormulaForce = (value & " mm")
             End Set
         End Property
 
@@ -1081,90 +1081,90 @@ Namespace ShapeWrapper
         Public Property Width() As Double
 
             Get
-                Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowXFormOut, _
-                                   VTool.VisCellIndices.visXFormWidth).ResultIU
+                Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowXFormOut, _
+                                   Visio.VisCellIndices.visXFormWidth).ResultIU
 
             End Get
 
             Set(ByVal value As Double)
-                mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                 VTool.VisRowIndices.visRowXFormOut, _
-                                 VTool.VisCellIndices.visXFormWidth).ResultIUForce() = value
+                mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                 Visio.VisRowIndices.visRowXFormOut, _
+                                 Visio.VisCellIndices.visXFormWidth).ResultIUForce() = value
             End Set
         End Property
 
         Public Property Height() As Double
             Get
-                Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                    VTool.VisRowIndices.visRowXFormOut, _
-                                    VTool.VisCellIndices.visXFormHeight).ResultIU
+                Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                    Visio.VisRowIndices.visRowXFormOut, _
+                                    Visio.VisCellIndices.visXFormHeight).ResultIU
             End Get
 
             Set(ByVal value As Double)
-                mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                             VTool.VisRowIndices.visRowXFormOut, _
-                             VTool.VisCellIndices.visXFormHeight).ResultIUForce() = value
+                mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                             Visio.VisRowIndices.visRowXFormOut, _
+                             Visio.VisCellIndices.visXFormHeight).ResultIUForce() = value
             End Set
         End Property
 
         Public Property PinX() As Double
             Get
-                Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                       VTool.VisRowIndices.visRowXFormOut, _
-                                       VTool.VisCellIndices.visXFormPinX).ResultIU
+                Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                       Visio.VisRowIndices.visRowXFormOut, _
+                                       Visio.VisCellIndices.visXFormPinX).ResultIU
             End Get
             Set(ByVal value As Double)
-                mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                        VTool.VisRowIndices.visRowXFormOut, _
-                                        VTool.VisCellIndices.visXFormPinX).ResultIUForce() = value
+                mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                        Visio.VisRowIndices.visRowXFormOut, _
+                                        Visio.VisCellIndices.visXFormPinX).ResultIUForce() = value
             End Set
         End Property
 
         Public Property PinY() As Double
             Get
-                Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                     VTool.VisRowIndices.visRowXFormOut, _
-                                     VTool.VisCellIndices.visXFormPinY).ResultIU
+                Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                     Visio.VisRowIndices.visRowXFormOut, _
+                                     Visio.VisCellIndices.visXFormPinY).ResultIU
             End Get
             Set(ByVal value As Double)
-                mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                        VTool.VisRowIndices.visRowXFormOut, _
-                                        VTool.VisCellIndices.visXFormPinY).ResultIUForce() = value
+                mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                        Visio.VisRowIndices.visRowXFormOut, _
+                                        Visio.VisCellIndices.visXFormPinY).ResultIUForce() = value
             End Set
         End Property
 
         Public Property LocPinX() As Double
             Get
-                Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                       VTool.VisRowIndices.visRowXFormOut, _
-                                       VTool.VisCellIndices.visXFormLocPinX).ResultIU
+                Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                       Visio.VisRowIndices.visRowXFormOut, _
+                                       Visio.VisCellIndices.visXFormLocPinX).ResultIU
             End Get
             Set(ByVal value As Double)
-                mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                       VTool.VisRowIndices.visRowXFormOut, _
-                                       VTool.VisCellIndices.visXFormLocPinX).ResultIUForce() = value
+                mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                       Visio.VisRowIndices.visRowXFormOut, _
+                                       Visio.VisCellIndices.visXFormLocPinX).ResultIUForce() = value
             End Set
         End Property
 
         Public Property LocPinY() As Double
             Get
-                Return mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                     VTool.VisRowIndices.visRowXFormOut, _
-                                     VTool.VisCellIndices.visXFormLocPinY).ResultIU
+                Return mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                     Visio.VisRowIndices.visRowXFormOut, _
+                                     Visio.VisCellIndices.visXFormLocPinY).ResultIU
             End Get
             Set(ByVal value As Double)
-                mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                       VTool.VisRowIndices.visRowXFormOut, _
-                                       VTool.VisCellIndices.visXFormLocPinY).ResultIUForce() = value
+                mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                       Visio.VisRowIndices.visRowXFormOut, _
+                                       Visio.VisCellIndices.visXFormLocPinY).ResultIUForce() = value
             End Set
         End Property
 
         Public Property Angle() As Double
             Get
-                Dim angleText As String = mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                   VTool.VisRowIndices.visRowXFormOut, _
-                                   VTool.VisCellIndices.visXFormAngle).ResultStr("")
+                Dim angleText As String = mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                   Visio.VisRowIndices.visRowXFormOut, _
+                                   Visio.VisCellIndices.visXFormAngle).ResultStr("")
 
                 ' ResultStr("") returns the angle with its unit text. The last four characters are
                 ' cut off and the rest is rounded to a whole number, so "30 deg" gives 30. The
@@ -1175,9 +1175,9 @@ Namespace ShapeWrapper
             End Get
 
             Set(ByVal value As Double)
-                mShape.CellsSRC(VTool.VisSectionIndices.visSectionObject, _
-                                             VTool.VisRowIndices.visRowXFormOut, _
-                                             VTool.VisCellIndices.visXFormAngle).ResultIUForce() = value * Math.PI / 180
+                mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
+                                             Visio.VisRowIndices.visRowXFormOut, _
+                                             Visio.VisCellIndices.visXFormAngle).ResultIUForce() = value * Math.PI / 180
             End Set
         End Property
 
