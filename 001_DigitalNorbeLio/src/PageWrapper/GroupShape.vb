@@ -28,9 +28,9 @@ Namespace PageWrapper
 
             '線色なし
             If (lineShapeTmp.LineTransparent = 100 Or lineShapeTmp.LinePattern = 0) _
-                    And lineShapeTmp.FillColor = &H4000000 Then
+                    And lineShapeTmp.FillColor = Constants.NoneColor Then
                 ' This is reached when the line is hidden (transparency 100 or pattern 0) and the
-                ' fill equals &H4000000. No object is added and the caller receives False.
+                ' fill equals NoneColor. No object is added and the caller receives False.
                 LogNone()
 
                 Return False
@@ -53,9 +53,9 @@ Namespace PageWrapper
 
             '直線カウントと。始終点一致が一致した場合、ポリゴンとする
             Dim matchF As Boolean
-            ' Not binds looser than =, so this reads "fill is not &H4000000". A closed path with
+            ' Not binds looser than =, so this reads "fill is not NoneColor". A closed path with
             ' such a fill goes to PolygonShapeGroup instead of becoming a line.
-            If Digital.NorbeLio.ShapeWrapper.ShapeAbstract.StartEndPointMatch(shape, 0) And Not lineShapeTmp.FillColor = &H4000000 Then
+            If Digital.NorbeLio.ShapeWrapper.ShapeAbstract.StartEndPointMatch(shape, 0) And Not lineShapeTmp.FillColor = Constants.NoneColor Then
                 matchF = True
             End If
 
@@ -144,7 +144,7 @@ Namespace PageWrapper
 
             '線色なし
             If (lineShapeTmp.LineTransparent = 100 Or lineShapeTmp.LinePattern = 0) _
-                    And lineShapeTmp.FillColor = &H4000000 Then
+                    And lineShapeTmp.FillColor = Constants.NoneColor Then
                 LogNone()
 
                 Return False
@@ -179,8 +179,8 @@ Namespace PageWrapper
                 '直線カウントと。始終点一致が一致した場合、ポリゴンとする
 
                 If Digital.NorbeLio.ShapeWrapper.ShapeAbstract.DivideStartEndPointMatch(strPathTmp, posPoint) _
-                  And Not lineShapeTmp.FillColor = &H4000000 Then
-                    ' Closed sections with a fill other than &H4000000 go into the same nested
+                  And Not lineShapeTmp.FillColor = Constants.NoneColor Then
+                    ' Closed sections with a fill other than NoneColor go into the same nested
                     ' group as the lines.
                     DividePolygonShapeGroup(lineShape, shape, angle, strPathTmp, posPoint)
                 Else
@@ -360,9 +360,9 @@ Namespace PageWrapper
             End If
 
             ' When the wrapper reports invalid geometry, the shape is drawn from its path instead.
-            ' It becomes a line when the fill equals &H4000000 and a polygon otherwise.
+            ' It becomes a line when the fill equals NoneColor and a polygon otherwise.
             If circleShapeTmp.invalidGeometry Then
-                If circleShapeTmp.FillColor = &H4000000 Then
+                If circleShapeTmp.FillColor = Constants.NoneColor Then
                     Return LineShapeGroup(obj, shape, angle)
                 Else
                     Return PolygonShapeGroup(obj, shape, angle)
@@ -443,7 +443,7 @@ Namespace PageWrapper
             End If
 
             If ellipseShapeTmp.invalidGeometry Then
-                If ellipseShapeTmp.FillColor = &H4000000 Then
+                If ellipseShapeTmp.FillColor = Constants.NoneColor Then
                     Return LineShapeGroup(obj, shape, angle)
                 Else
                     Return PolygonShapeGroup(obj, shape, angle)
@@ -454,7 +454,7 @@ Namespace PageWrapper
             ' multiple of 90 falls back to a path. Double Mod keeps fractions: 30 + 15 gives 45
             ' Mod 90 = 45, which becomes a polygon or line, while 180 gives 0, which stays a
             ' circle.
-            If (angle + ellipseShapeTmp.Angle) Mod 90 <> 0 And ellipseShapeTmp.FillColor = &H4000000 Then
+            If (angle + ellipseShapeTmp.Angle) Mod 90 <> 0 And ellipseShapeTmp.FillColor = Constants.NoneColor Then
                 Return LineShapeGroup(obj, shape, angle)
             End If
 
@@ -538,7 +538,7 @@ Namespace PageWrapper
             If angle + rectShapeTmp.Angle <> 0 AndAlso (angle + rectShapeTmp.Angle) Mod 90 <> 0 Then
                 ' A combined rotation that is a nonzero multiple of 90 still produces a rectangle.
                 ' Any other rotation goes to LineShapeGroup, which may still turn the shape into a
-                ' polygon when the path is closed and the fill is not &H4000000.
+                ' polygon when the path is closed and the fill is not NoneColor.
                 Return LineShapeGroup(obj, shape, angle)
             End If
 

@@ -51,9 +51,9 @@ Namespace PageWrapper
             End If
 
             If ellipseShape.invalidGeometry() Then
-                ' A fill value of 67108864 selects the line converter over the polygon converter,
+                ' A fill value of NoneColor selects the line converter over the polygon converter,
                 ' both here and in the rotation check below.
-                If ellipseShape.FillColor = 67108864 Then
+                If ellipseShape.FillColor = Constants.NoneColor Then
                     Return LineShapeMGGroup(obj, shape, angle, geometryNumber, pathCount)
                 Else
                     Return PolygonShapeMGGroup(obj, shape, angle, geometryNumber, pathCount)
@@ -63,7 +63,7 @@ Namespace PageWrapper
             ' Rotation is the group angle plus the shape's own angle, tested with Mod on Double.
             ' For example, 30 + 60 gives 0 and stays an ellipse, while 30 + 15 gives 45 and falls
             ' back. A small floating remainder such as 90.0000001 also counts as rotated.
-            If (angle + ellipseShape.Angle) Mod 90 <> 0 And ellipseShape.FillColor = 67108864 Then
+            If (angle + ellipseShape.Angle) Mod 90 <> 0 And ellipseShape.FillColor = Constants.NoneColor Then
                 Return LineShapeMGGroup(obj, shape, angle, geometryNumber, pathCount)
             Else
                 If (angle + ellipseShape.Angle) Mod 90 <> 0 Then
@@ -134,7 +134,7 @@ Namespace PageWrapper
                                          ByVal pathCount As Integer) As Boolean
 
             ' Draws an open polyline from x, y pairs in page inches. A closed outline whose fill
-            ' value is not 67108864 goes to PolygonShapeMGGroup instead.
+            ' value is not NoneColor goes to PolygonShapeMGGroup instead.
             Dim lineShape As LineShape = New LineShape(shape, geometryNumber)
             Dim parentShape As Visio.Shape
             Dim paths As ArrayList
@@ -143,7 +143,7 @@ Namespace PageWrapper
             'Trans=100 and pattern = 0           -> Excel No Display
             'Trans!=100 and pattern != 0         -> Excel Line
             If ((lineShape.LineTransparent = 100) Or (lineShape.LinePattern = 0)) And _
-                lineShape.FillColor = 67108864 Then
+                lineShape.FillColor = Constants.NoneColor Then
                 ' Transparency is checked before paths, so an invisible line with no paths logs
                 ' LogNone rather than LogNoneInvalidPath.
                 LogNone()
@@ -161,9 +161,9 @@ Namespace PageWrapper
             ' so at least four values are needed.
             paths = ShapeAbstract.ConvertPathsToXYtoPage(parentShape, ShapeAbstract.GetShapePaths(shape, pathCount))
 
-            ' A closed path with a fill value other than 67108864 is drawn as a polygon, and the
+            ' A closed path with a fill value other than NoneColor is drawn as a polygon, and the
             ' line branch is skipped.
-            If ShapeAbstract.StartEndPointMatch(shape, geometryNumber) And lineShape.FillColor <> 67108864 Then
+            If ShapeAbstract.StartEndPointMatch(shape, geometryNumber) And lineShape.FillColor <> Constants.NoneColor Then
                 'Polygon
                 Return PolygonShapeMGGroup(obj, shape, angle, geometryNumber, pathCount)
             Else
@@ -243,7 +243,7 @@ Namespace PageWrapper
             'Trans=100 and pattern = 0           -> Excel No Display
             'Trans!=100 and pattern != 0         -> Excel Line (Remove DivideLineProEX)
             If ((lineShape.LineTransparent = 100) Or (lineShape.LinePattern = 0)) And _
-                lineShape.FillColor = 67108864 Then
+                lineShape.FillColor = Constants.NoneColor Then
                 LogNone()
                 Return False
             End If
@@ -266,8 +266,8 @@ Namespace PageWrapper
                 Dim pathPosition() As String = Split(mmPosition(1), ",", -1)
 
                 ' A segment is sent to the polygon converter only when its own endpoints meet and
-                ' the fill value is not 67108864. Its return value is not checked.
-                If ShapeAbstract.DivideStartEndPointMatch(pathPosition, paths) And lineShape.FillColor <> 67108864 Then
+                ' the fill value is not NoneColor. Its return value is not checked.
+                If ShapeAbstract.DivideStartEndPointMatch(pathPosition, paths) And lineShape.FillColor <> Constants.NoneColor Then
                     DividePolygonShapeMGGroup(groupDivLine, shape, angle, geometryNumber, pathCount, pathPosition, paths)
                 Else
                     columnTopLeft = ((CDbl(paths(CInt(pathPosition(0)))) - x0_inch) * 25.4)
@@ -406,7 +406,7 @@ Namespace PageWrapper
 
             'GroupShape内の CircleShape図形の内部geometry値が  "0,0,  0,0,  0,0"の場合
             If circleShape.invalidGeometry() Then
-                If circleShape.FillColor = 67108864 Then
+                If circleShape.FillColor = Constants.NoneColor Then
                     Return LineShapeMGGroup(obj, shape, angle, geometryNumber, pathCount)
                 Else
                     Return PolygonShapeMGGroup(obj, shape, angle, geometryNumber, pathCount)

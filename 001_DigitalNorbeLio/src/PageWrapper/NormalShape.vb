@@ -21,8 +21,8 @@ Namespace PageWrapper
             Dim sLine As New LineShape(shape, 0)
 
             ' A shape is skipped only when the line is hidden (100 % transparent or pattern 0) and
-            ' the fill equals &H4000000, the value the comments below treat as a transparent fill.
-            If (sLine.LineTransparent = 100 Or sLine.LinePattern = 0) And sLine.FillColor = &H4000000 Then
+            ' the fill equals NoneColor, i.e. there is no fill.
+            If (sLine.LineTransparent = 100 Or sLine.LinePattern = 0) And sLine.FillColor = Constants.NoneColor Then
                 LogNone()
                 Return False
             ElseIf shape.Paths.Count < 1 Then
@@ -34,7 +34,7 @@ Namespace PageWrapper
             Dim lines As ArrayList = ShapeAbstract.GetShapePaths(shape, 1)
 
             '始点終点が一致する場合はポリゴンとして処理 
-            If ShapeAbstract.StartEndPointMatch(shape, 0) And Not sLine.FillColor = &H4000000 Then
+            If ShapeAbstract.StartEndPointMatch(shape, 0) And Not sLine.FillColor = Constants.NoneColor Then
                 '塗りの色が透過でない場合はポリゴンとして処理 
                 Return PolygonShape(obj, shape)
             Else
@@ -121,7 +121,7 @@ Namespace PageWrapper
             Dim y2 As Integer
             Dim objLine As EXCreatePackage.Parts.ShapeLine
 
-            If (sLine.LineTransparent = 100 Or sLine.LinePattern = 0) And sLine.FillColor = &H4000000 Then
+            If (sLine.LineTransparent = 100 Or sLine.LinePattern = 0) And sLine.FillColor = Constants.NoneColor Then
                 LogNone()
                 Return False
             Else
@@ -134,7 +134,7 @@ Namespace PageWrapper
                     Dim devidePaths() As String = Split(devide(1), ",")
 
                     'パーツごとに始点終点の一致を見る 
-                    If ShapeAbstract.DivideStartEndPointMatch(devidePaths, lines) And Not sLine.FillColor = &H4000000 Then
+                    If ShapeAbstract.DivideStartEndPointMatch(devidePaths, lines) And Not sLine.FillColor = Constants.NoneColor Then
                         '塗りの色が透過でない場合はポリゴンとして処理
                         DividePolygonShape(objLineGroup, shape, devidePaths, lines)
                     Else
@@ -271,7 +271,7 @@ Namespace PageWrapper
                 Return False
 
             ElseIf sCircle.invalidGeometry() Then
-                If sCircle.FillColor() = &H4000000 Then
+                If sCircle.FillColor() = Constants.NoneColor Then
                     Return LineShape(obj, shape)
                 Else
                     Return PolygonShape(obj, shape)
@@ -343,13 +343,13 @@ Namespace PageWrapper
 
             ElseIf sEllipse.invalidGeometry() Then
 
-                If sEllipse.FillColor() = &H4000000 Then
+                If sEllipse.FillColor() = Constants.NoneColor Then
                     Return LineShape(obj, shape)
                 Else
                     Return PolygonShape(obj, shape)
                 End If
 
-            ElseIf Not sEllipse.Angle() Mod 90 = 0 And sEllipse.FillColor() = &H4000000 Then
+            ElseIf Not sEllipse.Angle() Mod 90 = 0 And sEllipse.FillColor() = Constants.NoneColor Then
                 '楕円で、回転あり、塗りの色が透過の場合は線として処理する。
                 Return LineShape(obj, shape)
             ElseIf Not sEllipse.Angle() Mod 90 = 0 Then

@@ -16,9 +16,9 @@ Namespace PageWrapper
     Public Function LineShapeMG(ByVal obj As ShapeGroup, ByVal shape As Visio.Shape, ByVal geometryNumber As Integer, ByVal pathCount As Integer) As Boolean
       Dim ls As New LineShape(shape, geometryNumber)
       ' The shape is skipped only when the line is invisible (fully transparent or LinePattern 0)
-      ' and FillColor also equals &H4000000. A shape with an invisible line but some other fill
+      ' and FillColor also equals NoneColor. A shape with an invisible line but some other fill
       ' value still goes on.
-      If (ls.LineTransparent = 100 Or ls.LinePattern = 0) And ls.FillColor = &H4000000 Then
+      If (ls.LineTransparent = 100 Or ls.LinePattern = 0) And ls.FillColor = Constants.NoneColor Then
         LogNone()
         Return False
       End If
@@ -27,9 +27,9 @@ Namespace PageWrapper
         Return False
       End If
       Dim lspath As ArrayList = ShapeAbstract.GetShapePaths(shape, pathCount)
-      ' A path whose start and end points match, and that has a FillColor other than &H4000000, is
+      ' A path whose start and end points match, and that has a FillColor other than NoneColor, is
       ' drawn as a polygon. Any other path stays an open polyline.
-      If ShapeAbstract.StartEndPointMatch(shape, geometryNumber) And (Not ls.FillColor = &H4000000) Then
+      If ShapeAbstract.StartEndPointMatch(shape, geometryNumber) And (Not ls.FillColor = Constants.NoneColor) Then
         Return PolygonShapeMG(obj, shape, geometryNumber, pathCount)
       Else
         ' Paths are flat X,Y pairs in page inches. Visio Y grows upward, so Y is flipped against
@@ -75,7 +75,7 @@ Namespace PageWrapper
         Return False
       End If
       Dim linepath As ArrayList = ShapeAbstract.GetShapePaths(shape, pathCount)
-      If (dls.LineTransparent = 100 Or dls.LinePattern = 0) And dls.FillColor = &H4000000 Then
+      If (dls.LineTransparent = 100 Or dls.LinePattern = 0) And dls.FillColor = Constants.NoneColor Then
         LogNone()
         Return False
       End If
@@ -89,7 +89,7 @@ Namespace PageWrapper
         ' points are stored as flat X,Y pairs.
         Dim nts() As String = Split(CType(divlstypeList(i), String), "=")
         Dim ints() As String = Split(nts(1), ",")
-        If ShapeAbstract.DivideStartEndPointMatch(ints, linepath) And (Not dls.FillColor = &H4000000) Then
+        If ShapeAbstract.DivideStartEndPointMatch(ints, linepath) And (Not dls.FillColor = Constants.NoneColor) Then
           DividePolygonShapeMG(dgroup, shape, geometryNumber, pathCount, ints, linepath)
         Else
 
@@ -217,9 +217,9 @@ Namespace PageWrapper
         Return False
       End If
       ' Invalid geometry falls back to a path-based object. It becomes a line when FillColor
-      ' equals &H4000000 and a polygon otherwise.
+      ' equals NoneColor and a polygon otherwise.
       If cirS.invalidGeometry() Then
-        If cirS.FillColor = &H4000000 Then
+        If cirS.FillColor = Constants.NoneColor Then
           Return LineShapeMG(obj, shape, geometryNumber, pathCount)
         Else
           Return PolygonShapeMG(obj, shape, geometryNumber, pathCount)
@@ -259,7 +259,7 @@ Namespace PageWrapper
         Return False
       End If
       If ellipseS.invalidGeometry() Then
-        If ellipseS.FillColor = &H4000000 Then
+        If ellipseS.FillColor = Constants.NoneColor Then
           Return LineShapeMG(obj, shape, geometryNumber, pathCount)
         Else
           Return PolygonShapeMG(obj, shape, geometryNumber, pathCount)
@@ -267,7 +267,7 @@ Namespace PageWrapper
       End If
       ' The unfilled case must be tested before the next check. Otherwise every rotated ellipse
       ' would become a polygon.
-      If (Not ellipseS.Angle Mod 90 = 0) And ellipseS.FillColor = &H4000000 Then
+      If (Not ellipseS.Angle Mod 90 = 0) And ellipseS.FillColor = Constants.NoneColor Then
         Return LineShapeMG(obj, shape, geometryNumber, pathCount)
       End If
       If (Not ellipseS.Angle Mod 90 = 0) Then

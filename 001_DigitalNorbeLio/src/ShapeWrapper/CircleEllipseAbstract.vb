@@ -23,7 +23,7 @@ Namespace ShapeWrapper
         Public Function IsLineTransparent() As Boolean
             ' VB Or evaluates every operand, so all three cells are read even when the first
             ' already decides. Any one condition makes the line count as transparent.
-            If Me.LineTransparent = 100 Or Me.LinePattern < 1 Or Me.LineColor = 67108864 Then
+            If Me.LineTransparent = 100 Or Me.LinePattern < 1 Or Me.LineColor = Constants.NoneColor Then
                 Return True
             Else
                 Return False
@@ -31,8 +31,8 @@ Namespace ShapeWrapper
         End Function
 
         Public Function IsBackgroundTransparent() As Boolean
-            ' Both fill transparencies must be 100, or the fill color alone must equal 67108864.
-            If (Me.FillBackGroundTrans = 100 And Me.FillForeGroundTrans = 100) Or Me.FillColor = 67108864 Then
+            ' Both fill transparencies must be 100, or the fill color alone must equal NoneColor.
+            If (Me.FillBackGroundTrans = 100 And Me.FillForeGroundTrans = 100) Or Me.FillColor = Constants.NoneColor Then
                 Return True
             Else
                 Return False

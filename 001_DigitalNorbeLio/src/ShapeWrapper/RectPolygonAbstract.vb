@@ -23,7 +23,7 @@ Namespace ShapeWrapper
         Public Function IsLineTransparent() As Boolean
             ' Any of the three conditions counts as transparent; Or reads all three cells
             ' regardless.
-            If Me.LineTransparent = 100 Or Me.LinePattern < 1 Or Me.LineColor = 67108864 Then
+            If Me.LineTransparent = 100 Or Me.LinePattern < 1 Or Me.LineColor = Constants.NoneColor Then
                 Return True
             Else
                 Return False
@@ -31,7 +31,7 @@ Namespace ShapeWrapper
         End Function
 
         Public Function IsBackgroundTransparent() As Boolean
-            If (Me.FillBackGroundTrans = 100 And Me.FillForeGroundTrans = 100) Or Me.FillColor = 67108864 Then
+            If (Me.FillBackGroundTrans = 100 And Me.FillForeGroundTrans = 100) Or Me.FillColor = Constants.NoneColor Then
                 Return True
             Else
                 Return False

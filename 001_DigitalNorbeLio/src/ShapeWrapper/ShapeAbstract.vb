@@ -872,10 +872,10 @@ Namespace ShapeWrapper
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoLine).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
-                    ' 67108864 is returned whenever the line is hidden, switched off or has
+                    ' NoneColor is returned whenever the line is hidden, switched off or has
                     ' pattern 0. It is above 16777215, the largest value visioColorToUInt can
                     ' produce, so it can be told apart from any colour.
-                    Return 67108864
+                    Return Constants.NoneColor
                 End If
 
 
@@ -883,7 +883,7 @@ Namespace ShapeWrapper
                                    Visio.VisRowIndices.visRowLine, _
                                    Visio.VisCellIndices.visLinePattern).ResultIU = 0 Then
 
-                    Return 67108864
+                    Return Constants.NoneColor
 
                 Else
                     Return visioColorToUInt(mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
@@ -902,14 +902,14 @@ Namespace ShapeWrapper
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
-                    Return 67108864
+                    Return Constants.NoneColor
                 End If
 
                 If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
                                    Visio.VisRowIndices.visRowFill, _
                                    Visio.VisCellIndices.visFillPattern).ResultIU = 0 Then
 
-                    Return 67108864
+                    Return Constants.NoneColor
                 Else
 
                     ' For pattern 1 the foreground colour is the fill colour; for patterned fills
@@ -938,14 +938,14 @@ Namespace ShapeWrapper
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
-                    Return 67108864
+                    Return Constants.NoneColor
                 End If
 
                 If mShape.CellsSRC(Visio.VisSectionIndices.visSectionObject, _
                                    Visio.VisRowIndices.visRowFill, _
                                    Visio.VisCellIndices.visFillPattern).ResultIU = 0 Then
 
-                    Return 67108864
+                    Return Constants.NoneColor
                 Else
 
                     If FillPattern > 1 Then
