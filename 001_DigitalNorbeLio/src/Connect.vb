@@ -40,7 +40,7 @@ Public Class Connect
             ' This is the same ID that CreateCustomToolbar writes into the button's arguments as
             ' "sid".
             mAddinCommand.SolutionID = Constants.SolutionID
-            mAppEventListener.SetEventListening(-32767, True)
+            mAppEventListener.SetEventListening(CShort(VisEventCodes.visEvtAdd + VisEventCodes.visEvtWindow), True)
         Catch ex As Exception
 
         End Try

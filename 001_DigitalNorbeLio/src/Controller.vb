@@ -124,7 +124,7 @@ Class Controller
         End If
 
         Dim toolbarIndex As Integer
-        Dim tbSet As Visio.ToolbarSet = CType(uiObject, Visio.IVUIObject).ToolbarSets.ItemAtID(2)
+        Dim tbSet As Visio.ToolbarSet = CType(uiObject, Visio.IVUIObject).ToolbarSets.ItemAtID(VisUIObjSets.visUIObjSetDrawing)
         Dim toolbars As Visio.Toolbars = CType(tbSet, Visio.IVToolbarSet).Toolbars
 
         ' If no caption matches, the loop leaves toolbarIndex equal to Count (3 toolbars give 3),

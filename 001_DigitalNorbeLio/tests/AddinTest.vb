@@ -25,7 +25,7 @@ Public Class AddinTest
             ' A second window of the drawing reuses the toolbar; another drawing gets none.
             doc.Pages(1).OpenDrawWindow()
             Dim captions As New List(Of String)
-            Dim toolbars As Toolbars = doc.CustomToolbars.ToolbarSets.ItemAtID(2).Toolbars
+            Dim toolbars As Toolbars = doc.CustomToolbars.ToolbarSets.ItemAtID(VisUIObjSets.visUIObjSetDrawing).Toolbars
             For i As Integer = 0 To toolbars.Count - 1
                 captions.Add(toolbars.Item(i).Caption)
             Next

@@ -40,7 +40,7 @@ Friend Class VisioRun
     End Function
 
     Public Shared Function Toolbar(ByVal doc As Document) As Toolbar
-        Dim toolbars As Toolbars = doc.CustomToolbars.ToolbarSets.ItemAtID(2).Toolbars
+        Dim toolbars As Toolbars = doc.CustomToolbars.ToolbarSets.ItemAtID(VisUIObjSets.visUIObjSetDrawing).Toolbars
         For i As Integer = 0 To toolbars.Count - 1
             If toolbars.Item(i).Caption = Constants.ToolBarName Then Return toolbars.Item(i)
         Next

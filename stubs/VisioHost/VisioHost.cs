@@ -75,7 +75,7 @@ namespace VisioHost
 
         private System.Collections.Generic.IEnumerable<Toolbar> Toolbars()
         {
-            Toolbars toolbars = drawing.CustomToolbars.ToolbarSets.ItemAtID(2).Toolbars;
+            Toolbars toolbars = drawing.CustomToolbars.ToolbarSets.ItemAtID((int)VisUIObjSets.visUIObjSetDrawing).Toolbars;
             for (int i = 0; i < toolbars.Count; i++)
             {
                 yield return toolbars[i];

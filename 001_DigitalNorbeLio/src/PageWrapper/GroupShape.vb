@@ -642,7 +642,7 @@ Namespace PageWrapper
             Dim pathCount As Integer
             Dim Row As Short
             '角丸ポリゴン
-            If polygonShapeTmp.LineRounding > 0 And angle + polygonShapeTmp.Angle = 0 And CType(linetypes(0), Integer) = 138 Then
+            If polygonShapeTmp.LineRounding > 0 And angle + polygonShapeTmp.Angle = 0 And CType(linetypes(0), Integer) = VisRowTags.visTagMoveTo Then
                 posPoint = New ArrayList
 
                 ' PinX and PinY are in the parent's coordinates, so they are mapped to the page
@@ -656,14 +656,14 @@ Namespace PageWrapper
                 pin_y = y0_inch - (pin_y + polygonShapeTmp.LocPinY)
 
                 '座標取得
-                Row = 10 '#define visSectionFirstComponent 10 VisSectionIndices
+                Row = VisSectionIndices.visSectionFirstComponent
                 ' Section row 0 is skipped, and rows 1 to RowCount-1 give one X,Y pair each from
                 ' columns 0 and 1. At least three such rows are needed, because indexes 0 to 5 are
                 ' read next.
                 pathCount = shape.RowCount(Row)
                 For i = 0 To pathCount - 2
-                    posPoint.Add(shape.CellsSRC(Row, CType(i + 1, Short), 0).ResultIU)
-                    posPoint.Add(shape.CellsSRC(Row, CType(i + 1, Short), 1).ResultIU)
+                    posPoint.Add(shape.CellsSRC(Row, CType(i + 1, Short), VisCellIndices.visX).ResultIU)
+                    posPoint.Add(shape.CellsSRC(Row, CType(i + 1, Short), VisCellIndices.visY).ResultIU)
                 Next
 
 
@@ -715,7 +715,7 @@ Namespace PageWrapper
                 For loopCnt As Integer = 6 To posPoint.Count - 2 Step 2
                     ' This is the same test as the branch above, so extra vertices use the same
                     ' coordinate system as the first three.
-                    If polygonShapeTmp.LineRounding > 0 And angle + polygonShapeTmp.Angle = 0 And CType(linetypes(0), Integer) = 138 Then
+                    If polygonShapeTmp.LineRounding > 0 And angle + polygonShapeTmp.Angle = 0 And CType(linetypes(0), Integer) = VisRowTags.visTagMoveTo Then
                         posMoveX = (CType(posPoint(loopCnt), Double) + pin_x) * 25.4
                         posMoveY = (polygonShapeTmp.Height - (CType(posPoint(loopCnt + 1), Double) - pin_y)) * 25.4
 

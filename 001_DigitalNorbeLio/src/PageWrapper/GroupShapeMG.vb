@@ -497,7 +497,7 @@ Namespace PageWrapper
             ' For an unrotated shape with LineRounding > 0 whose first geometry type is 138,
             ' vertices are read straight from the geometry section in shape-local inches instead
             ' of from Paths. The Paths.Count guard is not applied on this branch.
-            If (polygonShape.LineRounding > 0) And angle + polygonShape.Angle = 0 And CInt(geomeTypes(0)) = 138 Then
+            If (polygonShape.LineRounding > 0) And angle + polygonShape.Angle = 0 And CInt(geomeTypes(0)) = Visio.VisRowTags.visTagMoveTo Then
 
                 paths = New ArrayList()
 
@@ -510,12 +510,12 @@ Namespace PageWrapper
                 ' Visio geometry sections start at section index 10, so geometryNumber 0 maps to
                 ' section 10. Row 0 is the section's own row, so vertices are read from row 1 on,
                 ' with column 0 as X and column 1 as Y.
-                Dim section As Short = 10 + geometryNumber
+                Dim section As Short = Visio.VisSectionIndices.visSectionFirstComponent + geometryNumber
                 Dim countPaths As Integer = shape.RowCount(section)
 
                 For j As Integer = 0 To countPaths - 2
-                    paths.Add(shape.CellsSRC(section, j + 1, 0).ResultIU)
-                    paths.Add(shape.CellsSRC(section, j + 1, 1).ResultIU)
+                    paths.Add(shape.CellsSRC(section, j + 1, Visio.VisCellIndices.visX).ResultIU)
+                    paths.Add(shape.CellsSRC(section, j + 1, Visio.VisCellIndices.visY).ResultIU)
                 Next
 
                 columnTopLeft = (CDbl(paths(0)) + inv(0)) * 25.4
@@ -559,7 +559,7 @@ Namespace PageWrapper
                 ' The loop ends at Count - 2 so that paths(j + 1) exists, and an odd trailing
                 ' value is ignored.
                 For j = 6 To paths.Count - 2 Step 2
-                    If (polygonShape.LineRounding > 0) And angle + polygonShape.Angle = 0 And CInt(geomeTypes(0)) = 138 Then
+                    If (polygonShape.LineRounding > 0) And angle + polygonShape.Angle = 0 And CInt(geomeTypes(0)) = Visio.VisRowTags.visTagMoveTo Then
                         columnTopLeft = (CDbl(paths(j)) + inv(0)) * 25.4
                         rowTopLeft = (polygonShape.Height - (CDbl(paths(j + 1)) - inv(1))) * 25.4
                     Else

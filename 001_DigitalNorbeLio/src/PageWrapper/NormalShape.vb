@@ -503,7 +503,7 @@ Namespace PageWrapper
             ' straight from the Geometry1 rows instead of from Paths. Because And does not
             ' short-circuit, cellsGeomType(0) is read for every shape, so that list must not be
             ' empty.
-            If sPoly.LineRounding() > 0 And sPoly.Angle() = 0 And CType(cellsGeomType(0), Integer) = 138 Then
+            If sPoly.LineRounding() > 0 And sPoly.Angle() = 0 And CType(cellsGeomType(0), Integer) = Visio.VisRowTags.visTagMoveTo Then
                 polyPaths = New ArrayList
                 ' px0 is the shape's left edge relative to x0_inch, and py0 is y0_inch minus the
                 ' shape's top edge.
@@ -565,7 +565,7 @@ Namespace PageWrapper
                 For n As Integer = 6 To polyPaths.Count - 1 Step 2
                     ' This test must stay identical to the one above, or the appended vertices
                     ' would use a different coordinate system from the first three.
-                    If sPoly.LineRounding() > 0 And sPoly.Angle() = 0 And CType(cellsGeomType(0), Integer) = 138 Then
+                    If sPoly.LineRounding() > 0 And sPoly.Angle() = 0 And CType(cellsGeomType(0), Integer) = Visio.VisRowTags.visTagMoveTo Then
                         px1 = ((CType(polyPaths(n), Double) + px0) * 25.4)
                         py1 = ((sPoly.Height() - (CType(polyPaths(n + 1), Double) - py0)) * 25.4)
                     Else

@@ -320,7 +320,7 @@ Namespace PageWrapper
       Dim locpy As Double
       If (ps.LineRounding > 0) And
          ps.Angle = 0 And
-         pstypeList(0) = 138 Then
+         pstypeList(0) = Visio.VisRowTags.visTagMoveTo Then
         polypath = New ArrayList
         ' Local vertices are shifted by PinX - LocPinX to reach page X. This is a pure
         ' translation, so the branch requires Angle = 0.
@@ -330,11 +330,11 @@ Namespace PageWrapper
         ' Visio geometry sections start at section index 10, so this is the section for
         ' geometryNumber. Row 0 is skipped because vertex rows start at 1. Cells 0 and 1 are the
         ' row's X and Y in internal units (inches), local to the shape.
-        Dim ssx As Short = CType(10 + geometryNumber, Short)
+        Dim ssx As Short = Visio.VisSectionIndices.visSectionFirstComponent + geometryNumber
         Dim rowCount As Integer = shape.RowCount(ssx)
         For i As Integer = 0 To rowCount - 2
-          polypath.Add(shape.CellsSRC(ssx, CType(i + 1, Short), 0).ResultIU)
-          polypath.Add(shape.CellsSRC(ssx, CType(i + 1, Short), 1).ResultIU)
+          polypath.Add(shape.CellsSRC(ssx, CType(i + 1, Short), Visio.VisCellIndices.visX).ResultIU)
+          polypath.Add(shape.CellsSRC(ssx, CType(i + 1, Short), Visio.VisCellIndices.visY).ResultIU)
         Next
         posX = polypath(0) + locpx
         ' This equals y0_inch - (PinY - LocPinY + localY), the same flipped page Y as the path
@@ -372,7 +372,7 @@ Namespace PageWrapper
         For i As Integer = 6 To polypath.Count - 1 Step 2
           If (ps.LineRounding > 0) And
              ps.Angle = 0 And
-             pstypeList(0) = 138 Then
+             pstypeList(0) = Visio.VisRowTags.visTagMoveTo Then
             ' Later vertices must use the same transform as the first three, so the branch test is
             ' repeated here.
             pposX = (polypath(i) + locpx) * 25.4

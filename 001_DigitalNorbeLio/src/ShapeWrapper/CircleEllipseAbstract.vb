@@ -49,7 +49,7 @@ Namespace ShapeWrapper
             Dim al As New ArrayList(s)
             ' Geometry counts from section 10, visSectionFirstComponent, so 0 selects the first
             ' geometry section.
-            row = 10 + Me.Geometry
+            row = Visio.VisSectionIndices.visSectionFirstComponent + Me.Geometry
             rowCnt = mShape.RowCount(row)
             ' Row 0 is skipped; formulas are collected from row 1 onward, cell by cell, in row
             ' order.

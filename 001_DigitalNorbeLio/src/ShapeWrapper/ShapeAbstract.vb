@@ -61,7 +61,7 @@ Namespace ShapeWrapper
         Overloads Public Shared Function GetShapeKind(ByVal shape As Visio.Shape, Optional ByVal GeometryNumber As Integer = 0, Optional ByVal NotGroupCheck As Boolean = False, Optional ByVal PathCount As Integer = 1, Optional ByVal PathCheck As Boolean = False) As ShapeKind
 
             '図形がDPIプロパティをもつ場合 - 初期設定にてDPIが設定されている可能性が高い
-            If shape.CellExists("User.ShapeKind", 0) = -1 Then
+            If shape.CellExists("User.ShapeKind", 0) = Visio.VisBoolean.visTrue Then
                 If shape.Cells("User.ShapeKind").ResultStr(0) = "Digital.NorbeLio.Shape.DPI" Then
                     Return ShapeKind.DPIShape
                 End If
@@ -73,7 +73,7 @@ Namespace ShapeWrapper
             End If
 
             '辺要素を持たない図形の場合 - 辺の線間からは子図形、親図形判断でのグルーピング無し
-            If shape.CellsSRCExists(Visio.VisSectionIndices.visSectionObject, Visio.VisRowIndices.visRowForeign, Visio.VisCellIndices.visFrgnImgWidth, 0) = -1 Then
+            If shape.CellsSRCExists(Visio.VisSectionIndices.visSectionObject, Visio.VisRowIndices.visRowForeign, Visio.VisCellIndices.visFrgnImgWidth, 0) = Visio.VisBoolean.visTrue Then
                 Return ShapeKind.ImageShape
             End If
 
@@ -90,7 +90,7 @@ Namespace ShapeWrapper
             ' Only the first row type picks the family. A first type not listed here falls off the
             ' end of the function, which then returns 0, i.e. NA_Point.
             Select Case CInt(geometryTypes(0))
-                Case 138 '  move to
+                Case Visio.VisRowTags.visTagMoveTo
                     Dim geometryPoints As ArrayList = GetGeometryListXY(shape, GeometryNumber)
                     Dim geometryPointCounter As Integer = 0
 
@@ -133,7 +133,7 @@ Namespace ShapeWrapper
                     ' the path at PathCount has exactly one element fewer than the row count.
                     ' AndAlso keeps Paths.Item from being read on a shape without paths.
                     For roop As Integer = 1 To geometryTypes.Count - 1
-                        If CInt(geometryTypes(roop)) = 138 AndAlso shape.Paths.Count > 0 Then
+                        If CInt(geometryTypes(roop)) = Visio.VisRowTags.visTagMoveTo AndAlso shape.Paths.Count > 0 Then
                             If shape.Paths.Item(PathCount).Count = geometryTypes.Count - 1 Then
                                 divFlg = True
 
@@ -162,7 +162,7 @@ Namespace ShapeWrapper
                         Return ShapeKind.PolygonShape
                     End If
 
-                Case 143
+                Case Visio.VisRowTags.visTagEllipse
                     ' Width and height are compared in whole millimetres, the unit of the parts.
                     ' For example, 2.3 in and 2.4 in give 58 and 61, so the shape is an ellipse.
                     If CInt(shape.CellsSRC(Visio.VisSectionIndices.visSectionObject, Visio.VisRowIndices.visRowXFormOut, Visio.VisCellIndices.visXFormWidth).ResultIU * 25.4) = CInt(shape.CellsSRC(Visio.VisSectionIndices.visSectionObject, Visio.VisRowIndices.visRowXFormOut, Visio.VisCellIndices.visXFormHeight).ResultIU * 25.4) Then
@@ -241,7 +241,7 @@ Namespace ShapeWrapper
             ' Geometry sections are addressed as section 10 plus the geometry number. Row 0 is the
             ' component row that holds the NoFill/NoLine/NoShow flags, so vertices start at row 1
             ' and there are RowCount - 1 of them.
-            Dim projectGeomCount As Short = 10 + GeometryNumber
+            Dim projectGeomCount As Short = Visio.VisSectionIndices.visSectionFirstComponent + GeometryNumber
             Dim geomCounter As Integer
             Dim geomCount As Integer = shape.RowCount(projectGeomCount)
 
@@ -267,7 +267,7 @@ Namespace ShapeWrapper
 
         Overloads Public Shared Function GetGeomeryTypeList(ByVal shape As Visio.Shape, Optional ByVal GeometryNumber As Integer = 0) As ArrayList
             Dim GeometryList As New ArrayList
-            Dim projectGeomCount As Short = 10 + GeometryNumber
+            Dim projectGeomCount As Short = Visio.VisSectionIndices.visSectionFirstComponent + GeometryNumber
             Dim geomCounter As Integer
             Dim geomCount As Integer = shape.RowCount(projectGeomCount)
 
@@ -290,7 +290,7 @@ Namespace ShapeWrapper
             ' the previous run is written as "startRow=firstIndex,lastIndex". For example, types
             ' [138,139,139,138,139] give "0=0,5" and then "3=6,9".
             For geomRows As Integer = 0 To geometryTypes.Count - 1
-                If divAfter > 0 AndAlso CInt(geometryTypes(geomRows)) = 138 Then
+                If divAfter > 0 AndAlso CInt(geometryTypes(geomRows)) = Visio.VisRowTags.visTagMoveTo Then
 
                     geometryDivTypeList.Add(divStart & "=" & divBefor & "," & divAfter - 1)
                     divBefor = divAfter
@@ -302,7 +302,7 @@ Namespace ShapeWrapper
 
             ' geometryTypes must not be empty, because its last entry is read. A run made only of
             ' a trailing 138 row is not emitted.
-            If CInt(geometryTypes(geometryTypes.Count - 1)) <> 138 Then
+            If CInt(geometryTypes(geometryTypes.Count - 1)) <> Visio.VisRowTags.visTagMoveTo Then
                 geometryDivTypeList.Add(divStart & "=" & divBefor & "," & divAfter - 1)
             End If
 
@@ -311,7 +311,7 @@ Namespace ShapeWrapper
 
         Overloads Public Shared Function IsNoFill(ByVal shape As Visio.Shape, Optional ByVal geometryNumber As Integer = 0) As Boolean
             ' Math.Abs(visTrue) is 1, the value the NoFill cell holds when it is set.
-            If shape.CellsSRC(10 + geometryNumber, Visio.VisRowIndices.visRowComponent, Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
+            If shape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + geometryNumber, Visio.VisRowIndices.visRowComponent, Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
                 Return True
             End If
 
@@ -321,7 +321,7 @@ Namespace ShapeWrapper
         Overloads Public Shared Function CheckGeometryTypesMoveToLineToExcept(ByVal geometryTypes As ArrayList) As Boolean
             For rowNum As Integer = 1 To geometryTypes.Count - 1
 
-                If Not CInt(geometryTypes(rowNum)) = 138 AndAlso Not CInt(geometryTypes(rowNum)) = 139 Then
+                If Not CInt(geometryTypes(rowNum)) = Visio.VisRowTags.visTagMoveTo AndAlso Not CInt(geometryTypes(rowNum)) = Visio.VisRowTags.visTagLineTo Then
                     Return True
                 End If
 
@@ -865,10 +865,10 @@ Namespace ShapeWrapper
                 ' The visibility flags come from the component row of geometry section 10 +
                 ' Geometry, i.e. the section given to the constructor (the first one by default).
                 ' Pattern and colour come from the shape-wide Object section.
-                If mShape.CellsSRC(10 + Geometry, _
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
-                    mShape.CellsSRC(10 + Geometry, _
+                    mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoLine).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
@@ -895,10 +895,10 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property FillColor() As UInteger
             Get
-                If mShape.CellsSRC(10 + Geometry, _
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
-                    mShape.CellsSRC(10 + Geometry, _
+                    mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
@@ -931,10 +931,10 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property FillPatternColor() As UInteger
             Get
-                If mShape.CellsSRC(10 + Geometry, _
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
-                    mShape.CellsSRC(10 + Geometry, _
+                    mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
@@ -963,10 +963,10 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property FillForeGroundTrans() As Integer
             Get
-                If mShape.CellsSRC(10 + Geometry, _
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
-                    mShape.CellsSRC(10 + Geometry, _
+                    mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
@@ -987,10 +987,10 @@ Namespace ShapeWrapper
         Public ReadOnly Property FillBackGroundTrans() As Integer
             Get
 
-                If mShape.CellsSRC(10 + Geometry, _
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
-                    mShape.CellsSRC(10 + Geometry, _
+                    mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoFill).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 
@@ -1010,10 +1010,10 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property LineTransparent() As Integer
             Get
-                If mShape.CellsSRC(10 + Geometry, _
+                If mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoShow).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Or _
-                    mShape.CellsSRC(10 + Geometry, _
+                    mShape.CellsSRC(Visio.VisSectionIndices.visSectionFirstComponent + Geometry, _
                                    Visio.VisRowIndices.visRowComponent, _
                                    Visio.VisCellIndices.visCompNoLine).ResultIU = Math.Abs(CShort(Visio.VisBoolean.visTrue)) Then
 

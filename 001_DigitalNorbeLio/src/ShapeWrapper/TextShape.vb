@@ -97,13 +97,13 @@ Namespace ShapeWrapper
 
         Public ReadOnly Property TextBold() As Boolean
             Get
-                Return (CInt(CharacterCell(Visio.VisCellIndices.visCharacterStyle).ResultIU) And 1) <> 0
+                Return (CInt(CharacterCell(Visio.VisCellIndices.visCharacterStyle).ResultIU) And Visio.VisCellVals.visBold) <> 0
             End Get
         End Property
 
         Public ReadOnly Property TextItalic() As Boolean
             Get
-                Return (CInt(CharacterCell(Visio.VisCellIndices.visCharacterStyle).ResultIU) And 2) <> 0
+                Return (CInt(CharacterCell(Visio.VisCellIndices.visCharacterStyle).ResultIU) And Visio.VisCellVals.visItalic) <> 0
             End Get
         End Property
 
@@ -115,7 +115,7 @@ Namespace ShapeWrapper
                 Dim align As Integer = CInt(mShape.CellsSRC(Visio.VisSectionIndices.visSectionParagraph, _
                                                             Visio.VisRowIndices.visRowParagraph, _
                                                             Visio.VisCellIndices.visHorzAlign).ResultIU)
-                If align = 1 Or align = 2 Then
+                If align = Visio.VisCellVals.visHorzCenter Or align = Visio.VisCellVals.visHorzRight Then
                     Return align
                 End If
                 Return 0
