@@ -117,7 +117,7 @@ Public Class MainForm
         Dim pcf As EXCreatePackage.PackageFileCreate = New EXCreatePackage.PackageFileCreate()
         Dim packageType As Integer = pcf.GetPackageType(Me.txtPkgName.Text)
         ' パッケージタイプを3自体が、NorbeLioで使われるパッケージファイルを意味している
-        If packageType <> 3 Then
+        If packageType <> EXCreatePackage.PackageFileCreate.PackageType Then
             MessageBox.Show(Me.mResource.Item("InvalidPackage"), Me.mResource.Item("Error"), _
                 MessageBoxButtons.OK, MessageBoxIcon.Error)
             pd.Dispose()
@@ -155,7 +155,7 @@ Public Class MainForm
             Dim success As Boolean = VisioPage.PackageFileCreate(pcf)
             If success Then
                 ' 一時ディレクトリを消去する
-                _Shared.DeleteDirectory(_Shared.GetAppFolderPath() & "tmp")
+                _Shared.DeleteDirectory(_Shared.GetAppFolderPath() & Constants.tempDirName)
 
                 ' パッケージファイルに追加する
                 Dim addFlag As Boolean = pcf.SavePackageFileAppend(Me.txtPkgName.Text, strTitle)

@@ -196,7 +196,7 @@ Public Class ConversionTest
             Assert.Equal({40, 100}, {(bound.Left + bound.Right) \ 2, (bound.Top + bound.Bottom) \ 2})
 
             ' The log lists each shape with what it became.
-            Dim logs As New IO.DirectoryInfo(_Shared.GetAppFolderPath() & "log")
+            Dim logs As New IO.DirectoryInfo(_Shared.GetAppFolderPath() & Constants.logDirName)
             Dim log As String() = IO.File.ReadAllLines(logs.GetFiles().OrderBy(Function(f) f.LastWriteTime).Last().FullName)
             Assert.Contains(line.Name & " Line -> Line", log)
             Assert.Contains(text.Name & " Text -> Text", log)

@@ -58,8 +58,8 @@ namespace EXCreatePackage{
                 } else if
                            (
                                 graphic_top_data.object_type == 65 ||
-                                graphic_top_data.object_type == 79 ||
-                                graphic_top_data.object_type == 80 ||
+                                graphic_top_data.object_type == GRAPHIC_OBJ_TYPE.GRAPHIC_TYPE_OVAL ||
+                                graphic_top_data.object_type == GRAPHIC_OBJ_TYPE.GRAPHIC_TYPE_POLYGON ||
                                 graphic_top_data.object_type == 82
                            ) {
                     if (graphic_top_data.lineColor.fg.IsTransparent() && graphic_top_data.fillColor.fg.IsTransparent()) {

@@ -961,10 +961,10 @@ Namespace PageWrapper
                 Return False
             End If
 
-            imagePath = _Shared.GetAppFolderPath() & "tmp\" & _Shared.GetTemporaryFileName("bmp")
+            imagePath = _Shared.GetAppFolderPath() & Constants.tempDirName & "\" & _Shared.GetTemporaryFileName("bmp")
             ' The tmp folder is created before Export, which writes the bitmap to imagePath. A
             ' fresh temporary name keeps images from overwriting each other.
-            _Shared.CreateDirectory(_Shared.GetAppFolderPath() & "tmp")
+            _Shared.CreateDirectory(_Shared.GetAppFolderPath() & Constants.tempDirName)
 
             ' The exported file is left in place, and reImageObj receives its path.
             shape.Export(imagePath)

@@ -689,10 +689,10 @@ Namespace PageWrapper
             Dim objImage As EXCreatePackage.Parts.ShapeImage
 
             Dim imageFile As String
-            imageFile = _Shared.GetAppFolderPath & "tmp\" & _Shared.GetTemporaryFileName("bmp")
+            imageFile = _Shared.GetAppFolderPath & Constants.tempDirName & "\" & _Shared.GetTemporaryFileName("bmp")
             ' The folder must exist before Export writes the file. Visio picks the export format
             ' from the .bmp extension.
-            _Shared.CreateDirectory(_Shared.GetAppFolderPath & "tmp")
+            _Shared.CreateDirectory(_Shared.GetAppFolderPath & Constants.tempDirName)
 
             'エクスポートイメージファイルを取得
             shape.Export(imageFile)

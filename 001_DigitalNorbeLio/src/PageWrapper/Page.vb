@@ -61,10 +61,10 @@ Friend Class Page
         obj.ResetObject()
 
         'Log Start
-        _Shared.CreateDirectory(_Shared.GetAppFolderPath & "log")
+        _Shared.CreateDirectory(_Shared.GetAppFolderPath & Constants.logDirName)
         ' The logger must exist before CreatePackage runs, because every shape handler writes to
         ' it.
-        log = New Logger(_Shared.GetAppFolderPath & "log\" & _Shared.GetTemporaryFileName("log"))
+        log = New Logger(_Shared.GetAppFolderPath & Constants.logDirName & "\" & _Shared.GetTemporaryFileName("log"))
 
 
         'Create screen parts data

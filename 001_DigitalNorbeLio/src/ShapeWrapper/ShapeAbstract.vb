@@ -62,7 +62,7 @@ Namespace ShapeWrapper
 
             '図形がDPIプロパティをもつ場合 - 初期設定にてDPIが設定されている可能性が高い
             If shape.CellExists("User.ShapeKind", 0) = Visio.VisBoolean.visTrue Then
-                If shape.Cells("User.ShapeKind").ResultStr(0) = "Digital.NorbeLio.Shape.DPI" Then
+                If shape.Cells("User.ShapeKind").ResultStr(0) = Constants.ShapeKindString.DPI Then
                     Return ShapeKind.DPIShape
                 End If
             End If
