@@ -88,8 +88,7 @@ namespace EXCreatePackage{
                 graphic_top_data.fillPattern.patternType = (byte)pattern;
             }
             public UInt32 GetFillPattern() {
-                uint type = graphic_top_data.fillPattern.patternType;
-                return type;
+                return graphic_top_data.fillPattern.patternType;
             }
             /// <summary>
             /// Hidden from the property grid because it is a fixed type tag, not an editable

@@ -108,7 +108,7 @@ namespace EXCreatePackage
                     byte[] aStr = new byte[stream.Length];
                     // The same timestamp written twice in the header is passed to the cipher, so a
                     // reader can recover it from the header.
-                    IOUtils.Cipher(((MemoryStream)stream).ToArray(), (Byte[])aStr, (int)stream.Length, intTime);
+                    IOUtils.Cipher(((MemoryStream)stream).ToArray(), aStr, (int)stream.Length, intTime);
 
                     writer.Write(aStr.Length);
                     writer.Write(aStr);

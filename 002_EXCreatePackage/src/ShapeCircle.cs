@@ -57,7 +57,7 @@ namespace EXCreatePackage {
                 }
             }
             public override CRect GetBoundRect() {
-                return new CRect((int)m_x1, (int)m_y1, (int)m_x2, (int)m_y2);
+                return new CRect(m_x1, m_y1, m_x2, m_y2);
             }
             public override UInt16 PluginID {
                 get {

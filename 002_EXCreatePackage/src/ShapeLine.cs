@@ -51,9 +51,9 @@ namespace EXCreatePackage {
                 // 点の数
                 writer.Write((Int16)m_LinePointList.Count);
                 for (int i = 0; i < m_LinePointList.Count; i++) {
-                    Point Point = (Point)m_LinePointList[i];
-                    writer.Write((Int16)Point.X);
-                    writer.Write((Int16)Point.Y);
+                    Point point = m_LinePointList[i];
+                    writer.Write((Int16)point.X);
+                    writer.Write((Int16)point.Y);
                 }
                 writer.Write((Int32)0);//PAD
             }
@@ -86,8 +86,7 @@ namespace EXCreatePackage {
                     }
                 }
                 if (m_LinePointList.Count == 1) {
-                    Point point2 = m_LinePointList[0];
-                    Point point = new Point(point2.X, m_LinePointList[0].Y);
+                    Point point = new Point(m_LinePointList[0].X, m_LinePointList[0].Y);
                     m_LinePointList.Add(point);
 
                 }
@@ -324,8 +323,7 @@ namespace EXCreatePackage {
                         bound.Top = m_LinePointList[i].Y;
                         bound.Bottom = m_LinePointList[i].Y;
                     } else {
-                        Point Point = (Point)m_LinePointList[i];
-                        CRect child = new CRect(Point.X, m_LinePointList[i].Y, m_LinePointList[i].X, m_LinePointList[i].Y);
+                        CRect child = new CRect(m_LinePointList[i].X, m_LinePointList[i].Y, m_LinePointList[i].X, m_LinePointList[i].Y);
 
                         CRect work = new CRect();
                         work.UnionRect(bound, child);

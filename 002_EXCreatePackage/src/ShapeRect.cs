@@ -91,8 +91,7 @@ namespace EXCreatePackage {
             }
 
             public override CRect GetBoundRect() {
-                CRect bound = new CRect((int)m_x1, (int)m_y1, (int)m_x2, (int)m_y2);
-                return bound;
+                return new CRect(m_x1, m_y1, m_x2, m_y2);
             }
             // 角丸属性を設定する
             public void SetRoundType(Int16 type) {

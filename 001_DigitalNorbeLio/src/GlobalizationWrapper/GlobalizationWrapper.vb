@@ -97,16 +97,14 @@ Public Class LoadXML
                             ' StringDictionary keys are case-insensitive, so for duplicate keys
                             ' the first value wins and later ones are skipped.
                             Me.mSettings.Add(CStr(et.Key), CStr(et.Value))
-                        Catch ex As Exception
-                            Dim foo As Exception = ex
+                        Catch
                         End Try
 
                     Next
                 End If
                 stream.Close()
 
-            Catch foo As Exception
-                Dim bar As Exception = foo
+            Catch
                 ' A file that fails to read is closed here, as it is after a good read.
                 If Not IsNothing(stream) Then stream.Close()
             End Try

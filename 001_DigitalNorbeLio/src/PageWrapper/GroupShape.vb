@@ -10,8 +10,8 @@ Namespace PageWrapper
     Class GroupShape
         Inherits NormalShapeMG
         Public Sub New( _
-        ByVal [page] As Microsoft.Office.Interop.Visio.Page, _
-        ByVal [resource] As Digital.NorbeLio.GlobalizationWrapper.LoadXML _
+        ByVal page As Microsoft.Office.Interop.Visio.Page, _
+        ByVal resource As Digital.NorbeLio.GlobalizationWrapper.LoadXML _
         )
 
             MyBase.New(page, resource)
@@ -21,8 +21,8 @@ Namespace PageWrapper
         '-------------------------
         Public Function LineShapeGroup( _
             ByVal obj As EXCreatePackage.Parts.ShapeGroup, _
-            ByVal [shape] As Microsoft.Office.Interop.Visio.Shape, _
-            ByVal [angle] As Double) As Boolean
+            ByVal shape As Microsoft.Office.Interop.Visio.Shape, _
+            ByVal angle As Double) As Boolean
 
             Dim lineShapeTmp As New Digital.NorbeLio.ShapeWrapper.LineShape(shape, 0)
 
@@ -71,12 +71,12 @@ Namespace PageWrapper
                 ' Assigning a Double to an Integer rounds to the nearest value, with halves going
                 ' to even. For example, x 3.5 in and x0_inch 1.0 give 2.5 × 25.4 = 63.5, which
                 ' becomes 64. A value outside the Int32 range throws OverflowException.
-                posMoveX = CType(CType(posPoint(0), Double) - x0_inch, Double) * 25.4
+                posMoveX = (CType(posPoint(0), Double) - x0_inch) * 25.4
                 ' Y is flipped because page Y grows upward. For example, y0_inch 8.0 and y 6.0
                 ' give 2.0 × 25.4 = 50.8, which becomes 51.
-                posMoveY = CType(y0_inch - CType(posPoint(1), Double), Double) * 25.4
-                posOutX = CType(CType(posPoint(2), Double) - x0_inch, Double) * 25.4
-                posOutY = CType(y0_inch - CType(posPoint(3), Double), Double) * 25.4
+                posMoveY = (y0_inch - CType(posPoint(1), Double)) * 25.4
+                posOutX = (CType(posPoint(2), Double) - x0_inch) * 25.4
+                posOutY = (y0_inch - CType(posPoint(3), Double)) * 25.4
 
                 lineObj = New EXCreatePackage.Parts.ShapeLine(posMoveX, posMoveY, posOutX, posOutY)
 
@@ -84,8 +84,8 @@ Namespace PageWrapper
                 If posMoveX < 0 Or dpiWidth < posMoveX Or posMoveY < 0 Or dpiHeight < posMoveY Then outOfFrame = True
                 If posPoint.Count > 4 Then
                     For loopCnt As Integer = 4 To posPoint.Count - 1 Step 2
-                        posMoveX = CType(CType(posPoint(loopCnt), Double) - x0_inch, Double) * 25.4
-                        posMoveY = CType(y0_inch - CType(posPoint(loopCnt + 1), Double), Double) * 25.4
+                        posMoveX = (CType(posPoint(loopCnt), Double) - x0_inch) * 25.4
+                        posMoveY = (y0_inch - CType(posPoint(loopCnt + 1), Double)) * 25.4
 
                         '移動量
                         lineObj.AddPosition(posMoveX, posMoveY)
@@ -127,8 +127,8 @@ Namespace PageWrapper
         '-------------------------
         Public Function DivideLineShapeGroup( _
             ByVal obj As EXCreatePackage.Parts.ShapeGroup, _
-            ByVal [shape] As Microsoft.Office.Interop.Visio.Shape, _
-            ByVal [angle] As Double) As Boolean
+            ByVal shape As Microsoft.Office.Interop.Visio.Shape, _
+            ByVal angle As Double) As Boolean
 
             Dim geotypes As ArrayList
             Dim lineShape As EXCreatePackage.Parts.ShapeGroup
@@ -185,10 +185,10 @@ Namespace PageWrapper
                     DividePolygonShapeGroup(lineShape, shape, angle, strPathTmp, posPoint)
                 Else
 
-                    posMoveX = CType(CType(posPoint(CInt(strPathTmp(0))), Double) - x0_inch, Double) * 25.4
-                    posMoveY = CType(y0_inch - CType(posPoint(CInt(strPathTmp(0)) + 1), Double), Double) * 25.4
-                    posOutX = CType(CType(posPoint(CInt(strPathTmp(0)) + 2), Double) - x0_inch, Double) * 25.4
-                    posOutY = CType(y0_inch - CType(posPoint(CInt(strPathTmp(0)) + 3), Double), Double) * 25.4
+                    posMoveX = (CType(posPoint(CInt(strPathTmp(0))), Double) - x0_inch) * 25.4
+                    posMoveY = (y0_inch - CType(posPoint(CInt(strPathTmp(0)) + 1), Double)) * 25.4
+                    posOutX = (CType(posPoint(CInt(strPathTmp(0)) + 2), Double) - x0_inch) * 25.4
+                    posOutY = (y0_inch - CType(posPoint(CInt(strPathTmp(0)) + 3), Double)) * 25.4
 
                     lineObj = New EXCreatePackage.Parts.ShapeLine(posMoveX, posMoveY, posOutX, posOutY)
 
@@ -199,8 +199,8 @@ Namespace PageWrapper
                         ' The loop includes end and reads end+1, so end must point at an X value
                         ' for the Y to exist.
                         For loopCnt2 As Integer = CInt(strPathTmp(0)) + 4 To CInt(strPathTmp(1)) Step 2
-                            posMoveX = CType(CType(posPoint(loopCnt2), Double) - x0_inch, Double) * 25.4
-                            posMoveY = CType(y0_inch - CType(posPoint(loopCnt2 + 1), Double), Double) * 25.4
+                            posMoveX = (CType(posPoint(loopCnt2), Double) - x0_inch) * 25.4
+                            posMoveY = (y0_inch - CType(posPoint(loopCnt2 + 1), Double)) * 25.4
 
                             '移動量
                             lineObj.AddPosition(posMoveX, posMoveY)
@@ -244,10 +244,10 @@ Namespace PageWrapper
         '-------------------------
         Public Function DividePolygonShapeGroup( _
             ByVal obj As EXCreatePackage.Parts.ShapeGroup, _
-            ByVal [shape] As Microsoft.Office.Interop.Visio.Shape, _
-            ByVal [angle] As Double, _
-            ByVal [pathNum] As String(), _
-            ByVal [linepaths] As ArrayList _
+            ByVal shape As Microsoft.Office.Interop.Visio.Shape, _
+            ByVal angle As Double, _
+            ByVal pathNum As String(), _
+            ByVal linepaths As ArrayList _
             ) As Boolean
 
             Dim polygonShapeTmp As New Digital.NorbeLio.ShapeWrapper.PolygonShape(shape, 0)
@@ -298,8 +298,8 @@ Namespace PageWrapper
             ' Points after the third are added up to and including the section's end index.
             If CInt(pathNum(0)) + 6 < CInt(pathNum(1)) Then
                 For loopCnt2 As Integer = CInt(pathNum(0)) + 6 To CInt(pathNum(1)) Step 2
-                    posMoveX = CType(CType(linepaths(loopCnt2), Double) - x0_inch, Double) * 25.4
-                    posMoveY = CType(y0_inch - CType(linepaths(loopCnt2 + 1), Double), Double) * 25.4
+                    posMoveX = (CType(linepaths(loopCnt2), Double) - x0_inch) * 25.4
+                    posMoveY = (y0_inch - CType(linepaths(loopCnt2 + 1), Double)) * 25.4
 
                     '移動量
 
@@ -347,8 +347,8 @@ Namespace PageWrapper
         '-------------------------
         Public Function CircleShapeGroup( _
             ByVal obj As EXCreatePackage.Parts.ShapeGroup, _
-            ByVal [shape] As Microsoft.Office.Interop.Visio.Shape, _
-            ByVal [angle] As Double) As Boolean
+            ByVal shape As Microsoft.Office.Interop.Visio.Shape, _
+            ByVal angle As Double) As Boolean
 
             Dim circleShapeTmp As New Digital.NorbeLio.ShapeWrapper.CircleShape(shape, 0)
 
@@ -390,10 +390,10 @@ Namespace PageWrapper
                 Digital.NorbeLio.ShapeWrapper.ShapeAbstract.ConvertPathsToXYtoPage( _
                     parentTmp, Digital.NorbeLio.ShapeWrapper.ShapeAbstract.GetShapePaths(shape, 1)))
 
-            posMoveX = CType(CType(posPoint(0), Double) - x0_inch, Double) * 25.4
-            posMoveY = CType(y0_inch - CType(posPoint(1), Double), Double) * 25.4
-            posOutX = CType(CType(posPoint(2), Double) - x0_inch, Double) * 25.4
-            posOutY = CType(y0_inch - CType(posPoint(3), Double), Double) * 25.4
+            posMoveX = (CType(posPoint(0), Double) - x0_inch) * 25.4
+            posMoveY = (y0_inch - CType(posPoint(1), Double)) * 25.4
+            posOutX = (CType(posPoint(2), Double) - x0_inch) * 25.4
+            posOutY = (y0_inch - CType(posPoint(3), Double)) * 25.4
 
             circleObj = New EXCreatePackage.Parts.ShapeCircle(posMoveX, posMoveY, posOutX, posOutY)
 
@@ -430,8 +430,8 @@ Namespace PageWrapper
 
         Public Function EllipseShapeGroup( _
             ByVal obj As EXCreatePackage.Parts.ShapeGroup, _
-            ByVal [shape] As Microsoft.Office.Interop.Visio.Shape, _
-            ByVal [angle] As Double) As Boolean
+            ByVal shape As Microsoft.Office.Interop.Visio.Shape, _
+            ByVal angle As Double) As Boolean
 
             Dim ellipseShapeTmp As New Digital.NorbeLio.ShapeWrapper.EllipseShape(shape, 0)
 
@@ -480,10 +480,10 @@ Namespace PageWrapper
                 Digital.NorbeLio.ShapeWrapper.ShapeAbstract.ConvertPathsToXYtoPage( _
                     parentTmp, Digital.NorbeLio.ShapeWrapper.ShapeAbstract.GetShapePaths(shape, 1)))
 
-            posMoveX = CType(CType(posPoint(0), Double) - x0_inch, Double) * 25.4
-            posMoveY = CType(y0_inch - CType(posPoint(1), Double), Double) * 25.4
-            posOutX = CType(CType(posPoint(2), Double) - x0_inch, Double) * 25.4
-            posOutY = CType(y0_inch - CType(posPoint(3), Double), Double) * 25.4
+            posMoveX = (CType(posPoint(0), Double) - x0_inch) * 25.4
+            posMoveY = (y0_inch - CType(posPoint(1), Double)) * 25.4
+            posOutX = (CType(posPoint(2), Double) - x0_inch) * 25.4
+            posOutY = (y0_inch - CType(posPoint(3), Double)) * 25.4
 
             circleObj = New EXCreatePackage.Parts.ShapeCircle(posMoveX, posMoveY, posOutX, posOutY)
 
@@ -522,8 +522,8 @@ Namespace PageWrapper
         '-------------------------
         Public Function RectShapeGroup( _
             ByVal obj As EXCreatePackage.Parts.ShapeGroup, _
-            ByVal [shape] As Microsoft.Office.Interop.Visio.Shape, _
-            ByVal [angle] As Double) As Boolean
+            ByVal shape As Microsoft.Office.Interop.Visio.Shape, _
+            ByVal angle As Double) As Boolean
 
             Dim rectShapeTmp As New Digital.NorbeLio.ShapeWrapper.RectShape(shape, 0)
 
@@ -560,10 +560,10 @@ Namespace PageWrapper
                 Digital.NorbeLio.ShapeWrapper.ShapeAbstract.ConvertPathsToXYtoPage( _
                     parentTmp, Digital.NorbeLio.ShapeWrapper.ShapeAbstract.GetShapePaths(shape, 1)))
 
-            posMoveX = CType(CType(posPoint(0), Double) - x0_inch, Double) * 25.4
-            posMoveY = CType(y0_inch - CType(posPoint(1), Double), Double) * 25.4
-            posOutX = CType(CType(posPoint(2), Double) - x0_inch, Double) * 25.4
-            posOutY = CType(y0_inch - CType(posPoint(3), Double), Double) * 25.4
+            posMoveX = (CType(posPoint(0), Double) - x0_inch) * 25.4
+            posMoveY = (y0_inch - CType(posPoint(1), Double)) * 25.4
+            posOutX = (CType(posPoint(2), Double) - x0_inch) * 25.4
+            posOutY = (y0_inch - CType(posPoint(3), Double)) * 25.4
 
             Dim rectObj As EXCreatePackage.Parts.ShapeRect
             rectObj = New EXCreatePackage.Parts.ShapeRect(posMoveX, posMoveY, posOutX, posOutY)
@@ -605,8 +605,8 @@ Namespace PageWrapper
         '-------------------------
         Public Function PolygonShapeGroup( _
             ByVal obj As EXCreatePackage.Parts.ShapeGroup, _
-            ByVal [shape] As Microsoft.Office.Interop.Visio.Shape, _
-            ByVal [angle] As Double) As Boolean
+            ByVal shape As Microsoft.Office.Interop.Visio.Shape, _
+            ByVal angle As Double) As Boolean
 
             Dim polygonShapeTmp As New Digital.NorbeLio.ShapeWrapper.PolygonShape(shape, 0)
 
@@ -769,8 +769,8 @@ Namespace PageWrapper
         '-------------------------
         Public Function TextShapeGroup( _
             ByVal obj As EXCreatePackage.Parts.ShapeGroup, _
-            ByVal [shape] As Microsoft.Office.Interop.Visio.Shape, _
-            ByVal [angle] As Double) As Boolean
+            ByVal shape As Microsoft.Office.Interop.Visio.Shape, _
+            ByVal angle As Double) As Boolean
 
             Dim textShapeTmp As New Digital.NorbeLio.ShapeWrapper.textShape(shape)
 
@@ -805,8 +805,8 @@ Namespace PageWrapper
                 ' LocPinX, and the top edge is pin Y minus LocPinY plus Height, flipped against
                 ' y0_inch. For example, pin 4, 5 with LocPin 1, 0.25, Height 0.5 and x0_inch 0,
                 ' y0_inch 8 gives 76 mm and 76 mm.
-                posMoveX = CType(CType(x_inch - textShapeTmp.LocPinX - x0_inch, Double) * 25.4, Integer)
-                posMoveY = CType(CType(y0_inch - (y_inch - textShapeTmp.LocPinY + textShapeTmp.Height), Double) * 25.4, Integer)
+                posMoveX = CType((x_inch - textShapeTmp.LocPinX - x0_inch) * 25.4, Integer)
+                posMoveY = CType((y0_inch - (y_inch - textShapeTmp.LocPinY + textShapeTmp.Height)) * 25.4, Integer)
 
             Else
                 '描画データ有りテキスト
@@ -819,8 +819,8 @@ Namespace PageWrapper
                     Digital.NorbeLio.ShapeWrapper.ShapeAbstract.ConvertPathsToXYtoPage( _
                         parentTmp, Digital.NorbeLio.ShapeWrapper.ShapeAbstract.GetShapePaths(shape, 1)))
                 ' Only the first corner of the box is used. Text gets no out-of-frame check.
-                posMoveX = CType(CType(posPoint(0), Double) - x0_inch, Double) * 25.4
-                posMoveY = CType(y0_inch - CType(posPoint(1), Double), Double) * 25.4
+                posMoveX = (CType(posPoint(0), Double) - x0_inch) * 25.4
+                posMoveY = (y0_inch - CType(posPoint(1), Double)) * 25.4
 
             End If
 
@@ -856,8 +856,8 @@ Namespace PageWrapper
         'テキスト: 矩形座標から計算値
         Public Function TextShapeGroupTop( _
             ByVal obj As EXCreatePackage.Parts.ShapeGroup, _
-            ByVal [shape] As Microsoft.Office.Interop.Visio.Shape, _
-            ByVal [angle] As Double) As Boolean
+            ByVal shape As Microsoft.Office.Interop.Visio.Shape, _
+            ByVal angle As Double) As Boolean
 
             Dim textShapeTmp As New Digital.NorbeLio.ShapeWrapper.textShape(shape)
 
@@ -889,12 +889,12 @@ Namespace PageWrapper
                 ' XYToPage step.
                 If parent_TopTmp.type = VisShapeTypes.visTypePage Then
                     posMoveX = CType((textShapeTmp.PinX - textShapeTmp.LocPinX - x0_inch) * 25.4, Integer)
-                    posMoveY = CType(CType(y0_inch - (textShapeTmp.PinY - textShapeTmp.LocPinY + textShapeTmp.Height), Double) * 25.4, Integer)
+                    posMoveY = CType((y0_inch - (textShapeTmp.PinY - textShapeTmp.LocPinY + textShapeTmp.Height)) * 25.4, Integer)
 
                 Else
                     parent_TopTmp.XYToPage(textShapeTmp.PinX, textShapeTmp.PinY, x_inch, y_inch)
-                    posMoveX = CType(CType(x_inch - textShapeTmp.LocPinX - x0_inch, Double) * 25.4, Integer)
-                    posMoveY = CType(CType(y0_inch - (y_inch - textShapeTmp.LocPinY + textShapeTmp.Height), Double) * 25.4, Integer)
+                    posMoveX = CType((x_inch - textShapeTmp.LocPinX - x0_inch) * 25.4, Integer)
+                    posMoveY = CType((y0_inch - (y_inch - textShapeTmp.LocPinY + textShapeTmp.Height)) * 25.4, Integer)
                 End If
             Else
                 If shape.Paths.Count < 1 Then
@@ -906,8 +906,8 @@ Namespace PageWrapper
                 ' ConvertPathsToXYtoPage step in between.
                 posPoint = textShapeTmp.GetSquarePath( _
                     Digital.NorbeLio.ShapeWrapper.ShapeAbstract.GetShapePaths(shape, 1))
-                posMoveX = CType(CType(posPoint(0), Double) - x0_inch, Double) * 25.4
-                posMoveY = CType(y0_inch - CType(posPoint(1), Double), Double) * 25.4
+                posMoveX = (CType(posPoint(0), Double) - x0_inch) * 25.4
+                posMoveY = (y0_inch - CType(posPoint(1), Double)) * 25.4
             End If
 
             reTextObj = New EXCreatePackage.Parts.ShapeText( _
@@ -941,8 +941,8 @@ Namespace PageWrapper
         '-------------------------
         Public Function ImageShapeGroup( _
                     ByVal obj As EXCreatePackage.Parts.ShapeGroup, _
-                    ByVal [shape] As Microsoft.Office.Interop.Visio.Shape, _
-                    ByVal [angle] As Double) As Boolean
+                    ByVal shape As Microsoft.Office.Interop.Visio.Shape, _
+                    ByVal angle As Double) As Boolean
 
             Dim reImageObj As EXCreatePackage.Parts.ShapeImage
             Dim parentTmp As Microsoft.Office.Interop.Visio.Shape
@@ -979,10 +979,10 @@ Namespace PageWrapper
             posPoint = imageShapeTmp.GetSquarePath( _
                 Digital.NorbeLio.ShapeWrapper.ShapeAbstract.ConvertPathsToXYtoPage( _
                     parentTmp, Digital.NorbeLio.ShapeWrapper.ShapeAbstract.GetShapePaths(shape, 1)))
-            posMoveX = CType(CType(posPoint(0), Double) - x0_inch, Double) * 25.4
-            posMoveY = CType(y0_inch - CType(posPoint(1), Double), Double) * 25.4
-            posOutX = CType(CType(posPoint(2), Double) - x0_inch, Double) * 25.4
-            posOutY = CType(y0_inch - CType(posPoint(3), Double), Double) * 25.4
+            posMoveX = (CType(posPoint(0), Double) - x0_inch) * 25.4
+            posMoveY = (y0_inch - CType(posPoint(1), Double)) * 25.4
+            posOutX = (CType(posPoint(2), Double) - x0_inch) * 25.4
+            posOutY = (y0_inch - CType(posPoint(3), Double)) * 25.4
             reImageObj = New EXCreatePackage.Parts.ShapeImage( _
             posMoveX, _
             posMoveY, _

@@ -195,8 +195,6 @@ Namespace PageWrapper
             ' The part needs at least three points (six values) starting at pathNum(0).
             Dim sPoly As New PolygonShape(shape, 0)
 
-            Dim x0 As Double
-
             Dim x1 As Integer
             Dim y1 As Integer
             Dim x2 As Integer
@@ -206,8 +204,7 @@ Namespace PageWrapper
             Dim objPoly As EXCreatePackage.Parts.ShapePolygon
 
 
-            x0 = CType(linepaths(CType(pathNum(0), Integer)), Double) - x0_inch
-            x1 = (x0) * 25.4
+            x1 = ((CType(linepaths(CType(pathNum(0), Integer)), Double) - x0_inch) * 25.4)
             y1 = ((y0_inch - CType(linepaths(CType(pathNum(0), Integer) + 1), Double)) * 25.4)
             x2 = ((CType(linepaths(CType(pathNum(0), Integer) + 2), Double) - x0_inch) * 25.4)
             y2 = ((y0_inch - CType(linepaths(CType(pathNum(0), Integer) + 3), Double)) * 25.4)

@@ -198,7 +198,7 @@ Namespace PageWrapper
       If rectS.FillPatternProEX > 0 Then
         rect.SetFillPattern(CType(rectS.FillPatternProEX, UInteger))
       End If
-      rect.SetRoundType(CType(1, Short))
+      rect.SetRoundType(1)
       rect.SetRoundSize(CType(rectS.LineRoundingProEX, Short))
       obj.AddObject(rect)
       log.logging("Rect")

@@ -228,7 +228,7 @@ Friend Class Page
                 MultiGeometryGroup(obj, mems, angle)
             Else
 
-                Select Case ShapeWrapper.ShapeAbstract.GetShapeKind((mems))
+                Select Case ShapeWrapper.ShapeAbstract.GetShapeKind(mems)
 
                     Case ShapeWrapper.ShapeAbstract.ShapeKind.DPIShape
 

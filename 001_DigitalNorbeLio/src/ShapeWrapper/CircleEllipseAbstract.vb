@@ -58,7 +58,7 @@ Namespace ShapeWrapper
                 rowCellCnt = mShape.RowsCellCount(row, CShort(i))
                 For j = 0 To rowCellCnt - 1
                     Dim f As String
-                    f = CType(mShape.CellsSRC(row, CShort(i), j), Visio.Cell).Formula()
+                    f = mShape.CellsSRC(row, CShort(i), j).Formula()
                     sl.Add(f)
                 Next
             Next i

@@ -560,8 +560,7 @@ namespace EXCreatePackage.Parts
             LOGFONT logFont = GetLogFont();
             Size size = GetImageTextSize(logFont);
             // Right and bottom are inclusive: a 100x20 block at (10,5) gives (10,5,109,24).
-            CRect rect = new CRect((int)m_X, (int)this.m_Y, (int)this.m_X + size.Width - 1, (int)this.m_Y + size.Height - 1);
-            return rect;
+            return new CRect(m_X, m_Y, m_X + size.Width - 1, m_Y + size.Height - 1);
         }
 
         #region 設定値の属性変更系
