@@ -40,26 +40,26 @@ Class Controller
         End Set
     End Property
 
-    Sub ConvertForPeltetro(ByVal mResource As LoadXML)
-        Dim PageWrapper As New Digital.NorbeLio.PageWrapper.Page(Me.mActivePage, mResource)
+    Sub ConvertForPeltetro(ByVal resource As LoadXML)
+        Dim PageWrapper As New Digital.NorbeLio.PageWrapper.Page(Me.mActivePage, resource)
         Dim dpi As DPIShape = PageWrapper.GetDPIShape(Nothing)
         ' Without an outline shape on the page, the dialog is not opened.
         If IsNothing(dpi) Then
-            MessageBox.Show(mResource.Item("DPINotDropError"), Constants.ProductName, _
+            MessageBox.Show(resource.Item("DPINotDropError"), Constants.ProductName, _
                             MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return
         End If
 
-        Dim form As New MainForm(Me.mActivePage, mResource)
+        Dim form As New MainForm(Me.mActivePage, resource)
         form.ShowDialog()
         form.Dispose()
     End Sub
 
-    Public Sub DPIShapeDropped(ByVal shape As Visio.Shape, ByVal mResource As LoadXML)
-        Dim PageWrapper As New Digital.NorbeLio.PageWrapper.Page(Me.mActivePage, mResource)
+    Public Sub DPIShapeDropped(ByVal shape As Visio.Shape, ByVal resource As LoadXML)
+        Dim PageWrapper As New Digital.NorbeLio.PageWrapper.Page(Me.mActivePage, resource)
         Dim dpi As DPIShape = PageWrapper.GetDPIShape(shape)
         If Not IsNothing(dpi) Then
-            Dim res As DialogResult = MessageBox.Show(mResource.Item("DPIDropConfirm"), _
+            Dim res As DialogResult = MessageBox.Show(resource.Item("DPIDropConfirm"), _
                                     Constants.ProductName, MessageBoxButtons.YesNo, _
                                     MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
             ' Yes deletes only the first outline shape found on the page.

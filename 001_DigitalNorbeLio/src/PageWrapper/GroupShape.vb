@@ -131,16 +131,16 @@ Namespace PageWrapper
             ByVal angle As Double) As Boolean
 
             Dim geotypes As ArrayList
-            Dim lineShape As EXCreatePackage.Parts.ShapeGroup
+            Dim lineGroupObj As EXCreatePackage.Parts.ShapeGroup
             Dim lineShapeTmp As Digital.NorbeLio.ShapeWrapper.LineShape
             Dim linetypes As ArrayList
             Dim posPoint As ArrayList
 
-            lineShape = New EXCreatePackage.Parts.ShapeGroup
+            lineGroupObj = New EXCreatePackage.Parts.ShapeGroup
 
             lineShapeTmp = New Digital.NorbeLio.ShapeWrapper.LineShape(shape, 0)
 
-            geotypes = Digital.NorbeLio.ShapeWrapper.ShapeAbstract.GetGeomeryTypeList(shape, 0)
+            geotypes = Digital.NorbeLio.ShapeWrapper.ShapeAbstract.GetGeometryTypeList(shape, 0)
 
             '線色なし
             If (lineShapeTmp.LineTransparent = 100 Or lineShapeTmp.LinePattern = 0) _
@@ -182,7 +182,7 @@ Namespace PageWrapper
                   And Not lineShapeTmp.FillColor = Constants.NoneColor Then
                     ' Closed sections with a fill other than NoneColor go into the same nested
                     ' group as the lines.
-                    DividePolygonShapeGroup(lineShape, shape, angle, strPathTmp, posPoint)
+                    DividePolygonShapeGroup(lineGroupObj, shape, angle, strPathTmp, posPoint)
                 Else
 
                     posMoveX = (CType(posPoint(CInt(strPathTmp(0))), Double) - x0_inch) * 25.4
@@ -225,13 +225,13 @@ Namespace PageWrapper
                     '矢印
                     lineObj.SetArrowType(lineShapeTmp.LineBeginEndArrowProEX, lineShapeTmp.LineArrowTypeProEX)
 
-                    lineShape.AddObject(lineObj)
+                    lineGroupObj.AddObject(lineObj)
 
                 End If
             Next
             ' The nested group is added once, after all sections, even if every section was
             ' skipped.
-            obj.AddObject(lineShape)
+            obj.AddObject(lineGroupObj)
 
             'postionCheck
             log.logging("Line")
@@ -621,7 +621,7 @@ Namespace PageWrapper
             Dim linetypes As ArrayList
             Dim posPoint As ArrayList
 
-            linetypes = Digital.NorbeLio.ShapeWrapper.ShapeAbstract.GetGeomeryTypeList(shape, 0)
+            linetypes = Digital.NorbeLio.ShapeWrapper.ShapeAbstract.GetGeometryTypeList(shape, 0)
 
             Dim posMoveX As Integer
             Dim posMoveY As Integer
@@ -639,8 +639,8 @@ Namespace PageWrapper
             Dim pin_y As Double
             Dim polygonObj As EXCreatePackage.Parts.ShapePolygon
             Dim i As Integer
-            Dim pathCount As Integer
-            Dim Row As Short
+            Dim rowCount As Integer
+            Dim section As Short
             '角丸ポリゴン
             If polygonShapeTmp.LineRounding > 0 And angle + polygonShapeTmp.Angle = 0 And CType(linetypes(0), Integer) = VisRowTags.visTagMoveTo Then
                 posPoint = New ArrayList
@@ -656,14 +656,14 @@ Namespace PageWrapper
                 pin_y = y0_inch - (pin_y + polygonShapeTmp.LocPinY)
 
                 '座標取得
-                Row = VisSectionIndices.visSectionFirstComponent
+                section = VisSectionIndices.visSectionFirstComponent
                 ' Section row 0 is skipped, and rows 1 to RowCount-1 give one X,Y pair each from
                 ' columns 0 and 1. At least three such rows are needed, because indexes 0 to 5 are
                 ' read next.
-                pathCount = shape.RowCount(Row)
-                For i = 0 To pathCount - 2
-                    posPoint.Add(shape.CellsSRC(Row, CType(i + 1, Short), VisCellIndices.visX).ResultIU)
-                    posPoint.Add(shape.CellsSRC(Row, CType(i + 1, Short), VisCellIndices.visY).ResultIU)
+                rowCount = shape.RowCount(section)
+                For i = 0 To rowCount - 2
+                    posPoint.Add(shape.CellsSRC(section, CType(i + 1, Short), VisCellIndices.visX).ResultIU)
+                    posPoint.Add(shape.CellsSRC(section, CType(i + 1, Short), VisCellIndices.visY).ResultIU)
                 Next
 
 

@@ -237,7 +237,7 @@ Namespace PageWrapper
             Dim rowRightBottom As Integer
 
             lineShape = New LineShape(shape, geometryNumber)
-            geomeTypes = ShapeAbstract.GetGeomeryTypeList(shape, geometryNumber)
+            geomeTypes = ShapeAbstract.GetGeometryTypeList(shape, geometryNumber)
 
             'Line[139] Table
             'Trans=100 and pattern = 0           -> Excel No Display
@@ -492,7 +492,7 @@ Namespace PageWrapper
             End If
 
             parentShape = shape.Parent
-            Dim geomeTypes As ArrayList = ShapeAbstract.GetGeomeryTypeList(shape, geometryNumber)
+            Dim geomeTypes As ArrayList = ShapeAbstract.GetGeometryTypeList(shape, geometryNumber)
 
             ' For an unrotated shape with LineRounding > 0 whose first geometry type is 138,
             ' vertices are read straight from the geometry section in shape-local inches instead

@@ -105,7 +105,7 @@ Namespace PageWrapper
             ' was converted.
             Dim objLineGroup As New EXCreatePackage.Parts.ShapeGroup
             Dim sLine As New LineShape(shape, 0)
-            Dim cellsGeomType As ArrayList = ShapeAbstract.GetGeomeryTypeList(shape, 0)
+            Dim cellsGeomType As ArrayList = ShapeAbstract.GetGeometryTypeList(shape, 0)
 
             If shape.Paths.Count < 1 Then
                 LogNoneInvalidPath()
@@ -476,7 +476,7 @@ Namespace PageWrapper
             End If
 
             '形状タイプを取得
-            Dim cellsGeomType As ArrayList = ShapeAbstract.GetGeomeryTypeList(shape, 0)
+            Dim cellsGeomType As ArrayList = ShapeAbstract.GetGeometryTypeList(shape, 0)
             Dim x1 As Double
             Dim x2 As Double
             Dim xi As Double

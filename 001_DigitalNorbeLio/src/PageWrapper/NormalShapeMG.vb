@@ -69,7 +69,7 @@ Namespace PageWrapper
     Public Function DivideLineShapeMG(ByVal obj As ShapeGroup, ByVal shape As Visio.Shape, ByVal geometryNumber As Integer, ByVal pathCount As Integer) As Boolean
       Dim dgroup As New ShapeGroup
       Dim dls As New LineShape(shape, geometryNumber)
-      Dim lstypeList As ArrayList = ShapeAbstract.GetGeomeryTypeList(shape, geometryNumber)
+      Dim lstypeList As ArrayList = ShapeAbstract.GetGeometryTypeList(shape, geometryNumber)
       If shape.Paths.Count < 1 Then
         LogNoneInvalidPath()
         Return False
@@ -306,7 +306,7 @@ Namespace PageWrapper
         LogNone()
         Return False
       End If
-      Dim pstypeList As ArrayList = ShapeAbstract.GetGeomeryTypeList(shape, geometryNumber)
+      Dim pstypeList As ArrayList = ShapeAbstract.GetGeometryTypeList(shape, geometryNumber)
       Dim polypath As ArrayList
       ' These are kept as Double in inches so that both branches convert to millimetres only once,
       ' below.
@@ -330,11 +330,11 @@ Namespace PageWrapper
         ' Visio geometry sections start at section index 10, so this is the section for
         ' geometryNumber. Row 0 is skipped because vertex rows start at 1. Cells 0 and 1 are the
         ' row's X and Y in internal units (inches), local to the shape.
-        Dim ssx As Short = Visio.VisSectionIndices.visSectionFirstComponent + geometryNumber
-        Dim rowCount As Integer = shape.RowCount(ssx)
+        Dim section As Short = Visio.VisSectionIndices.visSectionFirstComponent + geometryNumber
+        Dim rowCount As Integer = shape.RowCount(section)
         For i As Integer = 0 To rowCount - 2
-          polypath.Add(shape.CellsSRC(ssx, CType(i + 1, Short), Visio.VisCellIndices.visX).ResultIU)
-          polypath.Add(shape.CellsSRC(ssx, CType(i + 1, Short), Visio.VisCellIndices.visY).ResultIU)
+          polypath.Add(shape.CellsSRC(section, CType(i + 1, Short), Visio.VisCellIndices.visX).ResultIU)
+          polypath.Add(shape.CellsSRC(section, CType(i + 1, Short), Visio.VisCellIndices.visY).ResultIU)
         Next
         posX = polypath(0) + locpx
         ' This equals y0_inch - (PinY - LocPinY + localY), the same flipped page Y as the path

@@ -74,18 +74,18 @@ Namespace PageWrapper
 
         Public Property PageHeight() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cPageHeight As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPage, _
                                     Visio.VisCellIndices.visPageHeight)
-                cPageWidth.ResultIUForce = value
+                cPageHeight.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cPageHeight As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPage, _
                                     Visio.VisCellIndices.visPageHeight)
-                Return cPageWidth.ResultIU
+                Return cPageHeight.ResultIU
             End Get
         End Property
 
@@ -95,71 +95,71 @@ Namespace PageWrapper
         ''' </summary>
         Public Property XRulerOrigin() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cXRulerOrigin As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visXRulerOrigin)
-                cPageWidth.ResultIUForce = value
+                cXRulerOrigin.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cXRulerOrigin As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                    Visio.VisSectionIndices.visSectionObject, _
                                    Visio.VisRowIndices.visRowRulerGrid, _
                                    Visio.VisCellIndices.visXRulerOrigin)
-                Return cPageWidth.ResultIU
+                Return cXRulerOrigin.ResultIU
             End Get
         End Property
 
         Public Property XGridOrigin() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cXGridOrigin As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visXGridOrigin)
-                cPageWidth.ResultIUForce = value
+                cXGridOrigin.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cXGridOrigin As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visXGridOrigin)
-                Return cPageWidth.ResultIU
+                Return cXGridOrigin.ResultIU
             End Get
         End Property
 
         Public Property YRulerOrigin() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cYRulerOrigin As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visYRulerOrigin)
-                cPageWidth.ResultIUForce = value
+                cYRulerOrigin.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cYRulerOrigin As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visYRulerOrigin)
-                Return cPageWidth.ResultIU
+                Return cYRulerOrigin.ResultIU
 
             End Get
         End Property
 
         Public Property YGridOrigin() As Double
             Set(ByVal value As Double)
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cYGridOrigin As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visYGridOrigin)
-                cPageWidth.ResultIUForce = value
+                cYGridOrigin.ResultIUForce = value
 
             End Set
             Get
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cYGridOrigin As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowRulerGrid, _
                                     Visio.VisCellIndices.visYGridOrigin)
-                Return cPageWidth.ResultIU
+                Return cYGridOrigin.ResultIU
             End Get
         End Property
 
@@ -167,20 +167,20 @@ Namespace PageWrapper
             Set(ByVal value As Boolean)
                 ' The cell is written as a formula, so value.ToString() stores the text "True" or
                 ' "False" rather than a number.
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cOnPage As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPrintProperties, _
                                     Visio.VisCellIndices.visPrintPropertiesOnPage)
-                cPageWidth.FormulaForce = value.ToString()
+                cOnPage.FormulaForce = value.ToString()
             End Set
             Get
                 ' Any nonzero result counts as on page, not only 1.
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cOnPage As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPrintProperties, _
                                     Visio.VisCellIndices.visPrintPropertiesOnPage)
                 '標準フレームはTrueでない場合がある
-                Return Not (cPageWidth.ResultIU = 0)
+                Return Not (cOnPage.ResultIU = 0)
             End Get
         End Property
 
@@ -190,18 +190,18 @@ Namespace PageWrapper
         ''' </summary>
         Public Property PrintPageOrientation() As Visio.VisCellVals
             Set(ByVal value As Visio.VisCellVals)
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cPageOrientation As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPrintProperties, _
                                     Visio.VisCellIndices.visPrintPropertiesPageOrientation)
-                cPageWidth.ResultIUForce = value
+                cPageOrientation.ResultIUForce = value
             End Set
             Get
-                Dim cPageWidth As Visio.Cell = mPage.PageSheet.CellsSRC( _
+                Dim cPageOrientation As Visio.Cell = mPage.PageSheet.CellsSRC( _
                                     Visio.VisSectionIndices.visSectionObject, _
                                     Visio.VisRowIndices.visRowPrintProperties, _
                                     Visio.VisCellIndices.visPrintPropertiesPageOrientation)
-                Return cPageWidth.ResultIU
+                Return cPageOrientation.ResultIU
             End Get
         End Property
 

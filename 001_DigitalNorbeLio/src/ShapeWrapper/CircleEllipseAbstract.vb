@@ -42,23 +42,23 @@ Namespace ShapeWrapper
         Public Function invalidGeometry() As Boolean
             Dim sl As New ArrayList
             Dim i As Integer
-            Dim row As Short
+            Dim section As Short
             Dim rowCnt As Integer
             Dim j As Integer
             Dim s() As String = {"Width*0.5", "Height*0.5", "Width*1", "Height*0.5", "Width*0.5", "Height*1"}
             Dim al As New ArrayList(s)
             ' Geometry counts from section 10, visSectionFirstComponent, so 0 selects the first
             ' geometry section.
-            row = Visio.VisSectionIndices.visSectionFirstComponent + Me.Geometry
-            rowCnt = mShape.RowCount(row)
+            section = Visio.VisSectionIndices.visSectionFirstComponent + Me.Geometry
+            rowCnt = mShape.RowCount(section)
             ' Row 0 is skipped; formulas are collected from row 1 onward, cell by cell, in row
             ' order.
             For i = 1 To rowCnt - 1
                 Dim rowCellCnt As Integer
-                rowCellCnt = mShape.RowsCellCount(row, CShort(i))
+                rowCellCnt = mShape.RowsCellCount(section, CShort(i))
                 For j = 0 To rowCellCnt - 1
                     Dim f As String
-                    f = mShape.CellsSRC(row, CShort(i), j).Formula()
+                    f = mShape.CellsSRC(section, CShort(i), j).Formula()
                     sl.Add(f)
                 Next
             Next i

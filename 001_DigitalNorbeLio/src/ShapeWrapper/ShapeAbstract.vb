@@ -79,7 +79,7 @@ Namespace ShapeWrapper
 
 
             '線と多角形の判断 - 図形ルートの最終がbeginかendを持つ
-            Dim geometryTypes As ArrayList = GetGeomeryTypeList(shape, GeometryNumber)
+            Dim geometryTypes As ArrayList = GetGeometryTypeList(shape, GeometryNumber)
             ' With no geometry rows, a shape with text is TextShape and an empty one is NA.
             If geometryTypes.Count < 1 And shape.Text.Length > 0 Then
                 Return ShapeKind.TextShape
@@ -265,7 +265,7 @@ Namespace ShapeWrapper
             Return New ArrayList(xy)
         End Function
 
-        Overloads Public Shared Function GetGeomeryTypeList(ByVal shape As Visio.Shape, Optional ByVal GeometryNumber As Integer = 0) As ArrayList
+        Overloads Public Shared Function GetGeometryTypeList(ByVal shape As Visio.Shape, Optional ByVal GeometryNumber As Integer = 0) As ArrayList
             Dim GeometryList As New ArrayList
             Dim projectGeomCount As Short = Visio.VisSectionIndices.visSectionFirstComponent + GeometryNumber
             Dim geomCounter As Integer
@@ -341,35 +341,35 @@ Namespace ShapeWrapper
 
             Dim descComparer As New DiscendingComparer
             Dim geometryPairs As New ArrayList
-            Dim gemotryLeft As New ArrayList
-            Dim gemotryRight As New ArrayList
+            Dim geometryLeft As New ArrayList
+            Dim geometryRight As New ArrayList
 
-            Dim geomrtyNumber As Integer
+            Dim geometryNumber As Integer
             Dim geometryKind As ShapeKind
 
-            For geomrtyNumber = 0 To shape.GeometryCount - 1
-                Dim noFillCheck As Boolean = IsNoFill(shape, geomrtyNumber)
+            For geometryNumber = 0 To shape.GeometryCount - 1
+                Dim noFillCheck As Boolean = IsNoFill(shape, geometryNumber)
 
                 ' Filled sections fall through to the lower block. No-fill sections are collected
                 ' separately and skip it.
                 If noFillCheck = False Then
                 ElseIf noFillCheck = NoFillOn Then
 
-                    geometryKind = GetShapeKind(shape, geomrtyNumber, True, 1, True)
+                    geometryKind = GetShapeKind(shape, geometryNumber, True, 1, True)
                     If geometryKind <> ShapeKind.NA And geometryKind <> ShapeKind.NA_Point Then
-                        GeometryList.Add(CStr(geomrtyNumber), forwardGeometryCount)
-                        geometryPairs.Add(geomrtyNumber)
+                        GeometryList.Add(CStr(geometryNumber), forwardGeometryCount)
+                        geometryPairs.Add(geometryNumber)
                         forwardGeometryCount += 1
 
                     End If
                     Continue For
                 End If
 
-                geometryKind = GetShapeKind(shape, geomrtyNumber, True, 1, True)
+                geometryKind = GetShapeKind(shape, geometryNumber, True, 1, True)
 
                 If geometryKind <> ShapeKind.NA And geometryKind <> ShapeKind.NA_Point Then
-                    GeometryList.Add(CStr(geomrtyNumber), forwardGeometryCount)
-                    gemotryLeft.Add(geomrtyNumber)
+                    GeometryList.Add(CStr(geometryNumber), forwardGeometryCount)
+                    geometryLeft.Add(geometryNumber)
                     forwardGeometryCount += 1
                 End If
 
@@ -377,18 +377,18 @@ Namespace ShapeWrapper
 
             ' The result lists filled sections first and no-fill sections after them, each group
             ' ordered by DiscendingComparer.
-            gemotryLeft.Sort(descComparer)
+            geometryLeft.Sort(descComparer)
             geometryPairs.Sort(descComparer)
 
-            For reverseCounter As Integer = 0 To gemotryLeft.Count - 1
-                gemotryRight.Add(gemotryLeft(reverseCounter))
+            For reverseCounter As Integer = 0 To geometryLeft.Count - 1
+                geometryRight.Add(geometryLeft(reverseCounter))
             Next
 
             For geometryCounter As Integer = 0 To geometryPairs.Count - 1
-                gemotryRight.Add(geometryPairs(geometryCounter))
+                geometryRight.Add(geometryPairs(geometryCounter))
             Next
 
-            Return gemotryRight
+            Return geometryRight
         End Function
 
         Overloads Public Shared Function ConvertPathsToXYtoPage(ByVal parentShape As Visio.Shape, ByVal linePaths As ArrayList) As ArrayList

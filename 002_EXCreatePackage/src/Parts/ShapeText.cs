@@ -615,7 +615,7 @@ namespace EXCreatePackage.Parts
         /// 斜体の取得を行う
         /// </summary>
         /// <returns></returns>
-        public bool GetITaic()
+        public bool GetItalic()
         {
             return m_bItalic;
         }
