@@ -2,7 +2,8 @@ Imports Microsoft.Office.Interop.Visio
 Imports Digital.NorbeLio.VisioHandle
 
 ''' <summary>
-''' Jobs A1 to A4, A9 and A10, driven through Connect as Visio drives it.
+''' Loading, the template window's toolbar, the outline's drop, the toolbar button, the document
+''' events and the errors shown, driven through Connect as Visio drives it.
 ''' </summary>
 Public Class AddinTest
 

@@ -4,7 +4,7 @@ Imports EXCreatePackage
 Imports EXCreatePackage.Parts
 
 ''' <summary>
-''' Job A8: the page's shapes become parts measured in millimetres from the outline's top-left
+''' The page's shapes become parts measured in millimetres from the outline's top-left
 ''' corner. The outline is 8 x 6 in, so the page is 8.3937 x 6.3937 in.
 ''' </summary>
 Public Class ConversionTest

@@ -2,7 +2,7 @@ Imports Microsoft.Office.Interop.Visio
 Imports EXCreatePackage
 
 ''' <summary>
-''' Jobs A5 and A6: MainForm's open and new buttons, reached from the toolbar button.
+''' MainForm's open and new buttons, reached from the toolbar button.
 ''' </summary>
 Public Class MainFormTest
 

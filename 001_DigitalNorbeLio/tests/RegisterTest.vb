@@ -3,7 +3,7 @@ Imports EXCreatePackage
 Imports EXCreatePackage.Parts
 
 ''' <summary>
-''' Job A7: MainForm's register button, reached from the toolbar button.
+''' MainForm's register button, reached from the toolbar button.
 ''' </summary>
 Public Class RegisterTest
 

@@ -7,7 +7,7 @@ using Xunit;
 namespace EXCreatePackage.Tests
 {
     /// <summary>
-    /// Jobs L1 and L2: new packages, their type, and appending parts.
+    /// New packages, their type, and appending parts.
     /// </summary>
     public class PackageFileTest
     {

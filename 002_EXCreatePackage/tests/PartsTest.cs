@@ -7,7 +7,7 @@ using Xunit;
 namespace EXCreatePackage.Tests
 {
     /// <summary>
-    /// Jobs L3 and L4: each part's record, the parts left out, and the preview image.
+    /// Each part's record, the parts left out, and the preview image.
     /// </summary>
     public class PartsTest
     {

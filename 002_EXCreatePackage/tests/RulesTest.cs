@@ -4,7 +4,7 @@ using Xunit;
 namespace EXCreatePackage.Tests
 {
     /// <summary>
-    /// The rules the package jobs rest on.
+    /// The rules that writing packages and drawing parts rest on.
     /// </summary>
     public class RulesTest
     {
