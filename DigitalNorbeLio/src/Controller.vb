@@ -113,39 +113,37 @@ Class Controller
         ResAppCommand.SolutionID = Constants.SolutionID
         ResAppCommand.SetValue("sid", Constants.SolutionID)
 
-        If IsNothing(CType(visDoc, Visio.IVDocument).CustomToolbars) Then
-            If IsNothing(CType(mApp, Visio.IVApplication).CustomToolbars) Then
+        If IsNothing(visDoc.CustomToolbars) Then
+            If IsNothing(mApp.CustomToolbars) Then
                 uiObject = mApp.BuiltInToolbars(0)
             Else
                 uiObject = mApp.CustomToolbars.Clone
             End If
         Else
-            uiObject = CType(visDoc, Visio.IVDocument).CustomToolbars
+            uiObject = visDoc.CustomToolbars
         End If
 
         Dim toolbarIndex As Integer
-        Dim tbSet As Visio.ToolbarSet = CType(uiObject, Visio.IVUIObject).ToolbarSets.ItemAtID(VisUIObjSets.visUIObjSetDrawing)
-        Dim toolbars As Visio.Toolbars = CType(tbSet, Visio.IVToolbarSet).Toolbars
+        Dim tbSet As Visio.ToolbarSet = uiObject.ToolbarSets.ItemAtID(VisUIObjSets.visUIObjSetDrawing)
+        Dim toolbars As Visio.Toolbars = tbSet.Toolbars
 
         ' If no caption matches, the loop leaves toolbarIndex equal to Count (3 toolbars give 3),
         ' which the next test detects.
-        For toolbarIndex = 0 To CType(toolbars, Visio.IVToolbars).Count - 1
-            newToolbar = CType(toolbars, Visio.IVToolbars).Item(toolbarIndex)
+        For toolbarIndex = 0 To toolbars.Count - 1
+            newToolbar = toolbars.Item(toolbarIndex)
             If newToolbar.Caption.Equals(Constants.ToolBarName) Then
                 Exit For
             End If
         Next
 
-        If CType(toolbars, Visio.IVToolbars).Count - 1 < toolbarIndex Then
+        If toolbars.Count - 1 < toolbarIndex Then
             ' Add the toolbar at end of collection.
-            newToolbar = CType(toolbars, Visio.IVToolbars). _
-                         AddAt(CType(toolbars, Visio.IVToolbars).Count + 1)
+            newToolbar = toolbars.AddAt(toolbars.Count + 1)
             newToolbar.Caption = Constants.ToolBarName
 
             ' Add the first tool button in the new custom toolbar.
-            Dim toolbarIts As Visio.ToolbarItems = CType(newToolbar, Visio.IVToolbar).ToolbarItems
-            ToolbarItemArg = CType(toolbarIts, Visio.IVToolbarItems). _
-                                             AddAt(0)
+            Dim toolbarIts As Visio.ToolbarItems = newToolbar.ToolbarItems
+            ToolbarItemArg = toolbarIts.AddAt(0)
             ResAppCommand.SetValue("cmd", Constants.CMD.ConvertForPeltetro)
 
             ToolbarItemArg.ActionText = MsgBoxRes.Item("visToolbarItem_ActionText")
@@ -156,14 +154,14 @@ Class Controller
             ToolbarItemArg.AddOnArgs = ResAppCommand.GetCommandString
             ToolbarItemArg.IconFileName(_Shared.GetSystemFolderPath() & "ToolbarIcon.ico")
         Else
-            Dim toolbarIts As Visio.ToolbarItems = CType(newToolbar, Visio.IVToolbar).ToolbarItems
+            Dim toolbarIts As Visio.ToolbarItems = newToolbar.ToolbarItems
             ' An existing toolbar is reused as is, and no second button is added.
-            ToolbarItemArg = CType(toolbarIts, Visio.IVToolbarItems).Item(0)
+            ToolbarItemArg = toolbarIts.Item(0)
         End If
         ' Make sure toolbar is visible.
-        CType(newToolbar, Visio.IVToolbar).Enabled = True
+        newToolbar.Enabled = True
         ' Activate toolbar set for document
-        CType(visDoc, Visio.IVDocument).SetCustomToolbars(uiObject)
+        visDoc.SetCustomToolbars(uiObject)
     End Sub
 
     Public Function LoadMsgboxResource() As LoadXML

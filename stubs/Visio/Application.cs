@@ -6,17 +6,7 @@ using System.Collections.Generic;
 
 namespace Microsoft.Office.Interop.Visio
 {
-    /// <summary>The Application members the add-in reaches through a cast to IVApplication.</summary>
-    public interface IVApplication
-    {
-        UIObject CustomToolbars { get; }
-
-        UIObject BuiltInToolbars(short fWhichToolbars);
-
-        void SetCustomToolbars(UIObject UIToolbarsObject);
-    }
-
-    public sealed class Application : IVApplication
+    public sealed class Application
     {
         private readonly List<Document> documents = new List<Document>();
         private readonly List<Window> windows = new List<Window>();

@@ -6,15 +6,7 @@ using System.Collections.Generic;
 
 namespace Microsoft.Office.Interop.Visio
 {
-    /// <summary>The Document members the add-in reaches through a cast to IVDocument.</summary>
-    public interface IVDocument
-    {
-        UIObject CustomToolbars { get; }
-
-        void SetCustomToolbars(UIObject UIToolbarsObject);
-    }
-
-    public sealed class Document : IVDocument
+    public sealed class Document
     {
         private readonly List<Page> pages = new List<Page>();
 

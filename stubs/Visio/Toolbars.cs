@@ -1,52 +1,13 @@
 // Stands in for Visio's toolbar objects (Visio is not to be had here): a UIObject holds toolbar
 // sets, a set holds toolbars, a toolbar holds items. Indexes are 0-based; AddAt past the end
-// appends. The I-named interfaces are what the add-in casts to; the classes implement them.
+// appends.
 
 using System;
 using System.Collections.Generic;
 
 namespace Microsoft.Office.Interop.Visio
 {
-    public interface IVUIObject
-    {
-        ToolbarSets ToolbarSets { get; }
-
-        UIObject Clone { get; }
-    }
-
-    public interface IVToolbarSet
-    {
-        Toolbars Toolbars { get; }
-    }
-
-    public interface IVToolbars
-    {
-        short Count { get; }
-
-        Toolbar this[int lIndex] { get; }
-
-        Toolbar AddAt(int lIndex);
-    }
-
-    public interface IVToolbar
-    {
-        string Caption { get; set; }
-
-        bool Enabled { get; set; }
-
-        ToolbarItems ToolbarItems { get; }
-    }
-
-    public interface IVToolbarItems
-    {
-        short Count { get; }
-
-        ToolbarItem this[int lIndex] { get; }
-
-        ToolbarItem AddAt(int lIndex);
-    }
-
-    public sealed class UIObject : IVUIObject
+    public sealed class UIObject
     {
         private UIObject()
         {
@@ -114,7 +75,7 @@ namespace Microsoft.Office.Interop.Visio
         }
     }
 
-    public sealed class ToolbarSet : IVToolbarSet
+    public sealed class ToolbarSet
     {
         internal ToolbarSet(int setID, string caption)
         {
@@ -140,7 +101,7 @@ namespace Microsoft.Office.Interop.Visio
         }
     }
 
-    public sealed class Toolbars : IVToolbars
+    public sealed class Toolbars
     {
         internal Toolbars()
         {
@@ -182,7 +143,7 @@ namespace Microsoft.Office.Interop.Visio
         }
     }
 
-    public sealed class Toolbar : IVToolbar
+    public sealed class Toolbar
     {
         internal Toolbar(string caption, bool enabled)
         {
@@ -208,7 +169,7 @@ namespace Microsoft.Office.Interop.Visio
         }
     }
 
-    public sealed class ToolbarItems : IVToolbarItems
+    public sealed class ToolbarItems
     {
         internal ToolbarItems()
         {
