@@ -42,7 +42,7 @@ namespace Microsoft.Office.Interop.Visio
         /// <summary>There is no undo model; a test sets this to act as an undo or redo in progress.</summary>
         public bool IsUndoingOrRedoing { get; set; }
 
-        /// <summary>Nothing until SetCustomToolbars is called.</summary>
+        /// <summary>Nothing: no host here gives the application custom toolbars.</summary>
         public UIObject CustomToolbars { get; private set; }
 
         /// <summary>A new copy of Visio's built-in toolbars; 0 (visToolBarMSOffice) is the only flavour.</summary>
@@ -53,11 +53,6 @@ namespace Microsoft.Office.Interop.Visio
                 throw new ArgumentException("Only the built-in toolbar flavour 0 exists.", "fWhichToolbars");
             }
             return UIObject.CreateBuiltIn();
-        }
-
-        public void SetCustomToolbars(UIObject UIToolbarsObject)
-        {
-            CustomToolbars = UIToolbarsObject;
         }
 
         /// <summary>
